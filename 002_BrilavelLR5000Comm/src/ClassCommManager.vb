@@ -74,6 +74,14 @@ Public Class ClassCommManager
         LR5092_End = 255
         Reset = 256
     End Enum
+
+    ''' <summary>
+    ''' Kind of a completion that EventRecvCompleted compares with the driver's CommStatus. A
+    ''' device-search request that ends in TIMEOUT raises no completion notice.
+    ''' </summary>
+    Public Enum enumCommInvokeKind As Byte
+        cikNotifyEvent = CommStatus.TIMEOUT
+    End Enum
 #End Region
 
 

@@ -11,12 +11,14 @@ Partial Friend Class ClassLR5000CommManager
     ''' </summary>
     ''' <remarks></remarks>
     Event Event_ConnectLR5000 As Event_ConnectLR5000EventHandler
+    Public Delegate Sub Event_ConnectLR5000EventHandler(ByVal infoLR5000 As List(Of ClassLR5000Info.InfoLR5000Base))
 
     ''' <summary>
     ''' LR5000が切断された時の通知
     ''' </summary>
     ''' <remarks></remarks>
     Event Event_RemoveLR5000 As Event_RemoveLR5000EventHandler
+    Public Delegate Sub Event_RemoveLR5000EventHandler(ByVal infoLR5000 As List(Of ClassLR5000Info.InfoLR5000Base))
 #End Region
 
 #Region "変数宣言"

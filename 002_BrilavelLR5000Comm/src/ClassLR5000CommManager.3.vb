@@ -467,58 +467,18 @@ Partial Friend Class ClassLR5000CommManager
            ByVal packet As ClassLR5000Packet.ApplicationPacket, _
            ByRef comm_status As ClassCommManager.CommStatus) As Object
         Dim rBoolean As Boolean
-        Dim rByte As Byte
-        Dim rByteArray() As Byte
         '初期化
         comm_status = ClassCommManager.CommStatus.FORMAT_ERROR
 
-        ' Byte 1 selects the sub-command and byte 2 holds its result, so the reply must be at
-        ' least 3 bytes; inspectionFirmVersion also reads bytes 3 and 4 and needs 5.
+        ' Byte 1 echoes the sub-command and byte 2 holds its result, so the reply must be at
+        ' least 3 bytes.
         Select Case CType(packet.ApplicationData(1), ClassLR5000Packet.enumInspectionSubCommand)
-            Case ClassLR5000Packet.enumInspectionSubCommand.inspectionOperationCheckModel, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionKeyCheck, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionLedDriveCheck, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionVoltageInputDisplay, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionAdjustDataCheck, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionAdjustDataWriteVoltage, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionFrameVoltage, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionAutoCalibration, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionExSensor, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionExSensorConnect, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionFIFOWriteReadCheck, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionSDReadWrite, _
-                 ClassLR5000Packet.enumInspectionSubCommand.settingReset, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionSDFormat, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionFirmware, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionResetLogCount, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionSDReadWrite192, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionKeyLedCheck
+            Case ClassLR5000Packet.enumInspectionSubCommand.Start To ClassLR5000Packet.enumInspectionSubCommand.Alarm_Stop
                 ' A zero result byte means pass and is returned as True; any other value gives
                 ' False, and comm_status is still COMM_OK.
                 comm_status = ClassCommManager.CommStatus.COMM_OK
                 rBoolean = IIf(packet.ApplicationData(2) = 0, True, False)
                 Return rBoolean
-            Case ClassLR5000Packet.enumInspectionSubCommand.inspectionAdjustDataWriteCalibration, _
-                 ClassLR5000Packet.enumInspectionSubCommand.inspectionAdjustDataWriteCurrent
-                ' These sub-commands return byte 2 unchanged as a Byte, not as pass or fail.
-                comm_status = ClassCommManager.CommStatus.COMM_OK
-                rByte = packet.ApplicationData(2)
-                Return rByte
-
-            Case ClassLR5000Packet.enumInspectionSubCommand.inspectionFirmVersion
-                ' A non-zero byte 2 reports RECEIVE_ERROR_STATUS, yet a two-byte array is
-                ' still returned.
-                comm_status = IIf(packet.ApplicationData(2) = 0, _
-                                  ClassCommManager.CommStatus.COMM_OK _
-                                 , ClassCommManager.CommStatus.RECEIVE_ERROR_STATUS)
-                ' ReDim (1) allocates two zero-filled bytes, so on failure the caller gets {0,
-                ' 0} rather than Nothing.
-                ReDim rByteArray(1)
-                If comm_status = ClassCommManager.CommStatus.COMM_OK Then
-                    Buffer.BlockCopy(packet.ApplicationData, 3, rByteArray, 0, 2)
-                End If
-                Return rByteArray
-
             Case Else
                 ' Unknown sub-commands return Nothing with comm_status left at FORMAT_ERROR.
                 Debug.Print(Now.ToString("HH:mm:ss.ff") & _

@@ -17,6 +17,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
 
 #Region "Event用デリゲート定義"
         Friend Event Event_DriverRemoveLR5000 As Event_DriverRemoveLR5000EventHandler
+        Friend Delegate Sub Event_DriverRemoveLR5000EventHandler(ByVal info As ClassLR5000Info.InfoLR5000Base)
 #End Region
 
 #Region "制御用変数"

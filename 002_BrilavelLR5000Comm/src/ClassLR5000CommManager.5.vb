@@ -93,11 +93,11 @@ Partial Friend Class ClassLR5000CommManager
                 ' _End goes through CommRequestJob with CallBackFunction and returns at once. No
                 ' reply is analyzed here, and obj is left untouched.
                 If C = enumInspectionSubCommand._End Then
-                    Return MyBase.CommRequestJob(Send, True, _
+                    Return Me.CommRequestJob(Send, True, _
                         New ClassCommManager.Delegate_CommCompleted(AddressOf CallBackFunction), Nothing, wait)
                 End If
 
-                stat = MyBase.syncSendJob(Send, wait)
+                stat = Me.syncSendJob(Send, wait)
                 If stat <> CommStatus.COMM_OK Then
                     Debug.Print(Now.ToString("HH:mm:ss.ff") & "Send_LR5000FactInspectionCommand, syncSendJob status = " & stat.ToString)
                     Return stat
@@ -213,7 +213,7 @@ Partial Friend Class ClassLR5000CommManager
             wait = 2000
 
             '通信
-            stat = MyBase.syncSendJob(Send, wait)
+            stat = Me.syncSendJob(Send, wait)
 
             'エラーチェック
             If stat <> CommStatus.COMM_OK Then
@@ -264,7 +264,7 @@ Partial Friend Class ClassLR5000CommManager
             wait = 2000
             ' Sent asynchronously, so the read data arrives through a_CallBackFunction, not this
             ' return value.
-            Status = MyBase.CommRequestJob(Send, False, a_CallBackFunction, a_IsCancelFunction, wait)
+            Status = Me.CommRequestJob(Send, False, a_CallBackFunction, a_IsCancelFunction, wait)
 
             Return Status
 
@@ -293,7 +293,7 @@ Partial Friend Class ClassLR5000CommManager
 
             ' 120000 ms is two minutes, far longer than the 2000 ms used for the other commands.
             wait = 120000
-            Status = MyBase.CommRequestJob(Send, True, Nothing, Nothing, wait)
+            Status = Me.CommRequestJob(Send, True, Nothing, Nothing, wait)
 
             Return Status
 
@@ -347,7 +347,7 @@ Partial Friend Class ClassLR5000CommManager
             If a_fSync Then
                 '同期処理
 
-                Status = MyBase.syncSendJob(Send, wait)
+                Status = Me.syncSendJob(Send, wait)
                 If Status <> CommStatus.COMM_OK Then
                     Debug.Print(Now.ToString("HH:mm:ss.ff") & ",Recv_LR5000MonitorValue, syncSendJob, status = " & Status.ToString)
                     Return Status
@@ -386,7 +386,7 @@ Partial Friend Class ClassLR5000CommManager
 
             ' Only reached when a_fSync is False. moni is not written, and the result goes to
             ' a_CallBackFunction.
-            Return MyBase.CommRequestJob(Send, a_fSync, a_CallBackFunction, Nothing, wait)
+            Return Me.CommRequestJob(Send, a_fSync, a_CallBackFunction, Nothing, wait)
 
         End Function
 
@@ -414,7 +414,7 @@ Partial Friend Class ClassLR5000CommManager
             If a_fSync Then
                 '同期処理
 
-                Status = MyBase.syncSendJob(Send, wait)
+                Status = Me.syncSendJob(Send, wait)
                 If Status <> CommStatus.COMM_OK Then
                     Return Status
                 End If
@@ -447,7 +447,7 @@ Partial Friend Class ClassLR5000CommManager
             End If
 
             ' Only the asynchronous case reaches here, and meas is not written.
-            Return MyBase.CommRequestJob(Send, a_fSync, a_CallBackFunction, Nothing, wait)
+            Return Me.CommRequestJob(Send, a_fSync, a_CallBackFunction, Nothing, wait)
 
         End Function
 
@@ -616,7 +616,7 @@ Partial Friend Class ClassLR5000CommManager
 
             If a_fSync Then
 
-                Status = MyBase.syncSendJob(Send, wait)
+                Status = Me.syncSendJob(Send, wait)
                 If Status <> CommStatus.COMM_OK Then
                     Return Status
                 End If
@@ -643,7 +643,7 @@ Partial Friend Class ClassLR5000CommManager
 
             End If
 
-            Return MyBase.CommRequestJob(Send, a_fSync, a_CallBackFunction, Nothing, wait)
+            Return Me.CommRequestJob(Send, a_fSync, a_CallBackFunction, Nothing, wait)
 
         End Function
 
@@ -664,7 +664,7 @@ Partial Friend Class ClassLR5000CommManager
 
             If a_fSync Then
 
-                Status = MyBase.syncSendJob(Send, wait)
+                Status = Me.syncSendJob(Send, wait)
                 If Status <> CommStatus.COMM_OK Then
                     Return Status
                 End If
@@ -693,7 +693,7 @@ Partial Friend Class ClassLR5000CommManager
 
             End If
 
-            Return MyBase.CommRequestJob(Send, a_fSync, a_CallBackFunction, Nothing, wait)
+            Return Me.CommRequestJob(Send, a_fSync, a_CallBackFunction, Nothing, wait)
 
         End Function
 

@@ -11,7 +11,6 @@ Partial Friend Class ClassLR5000CommManager
 #Region "Class member."
         '通信ドライバークラス
         '通信タイムアウト時間
-        Private Const DEFAULT_TIMEOUT_MS As Integer = 5 * 1000
 
         '通信受信終了
 
@@ -241,12 +240,12 @@ Partial Friend Class ClassLR5000CommManager
             ' Only a boxed enumLR5000Status is accepted.
             If result.GetType IsNot GetType(ClassLR5000Info.enumLR5000Status) Then Return ClassCommManager.CommStatus.FORMAT_ERROR
             loggerStatus = CType(result, ClassLR5000Info.enumLR5000Status)
-            ' idle and idle_recorded map to idle, and recording and wait_trigger map to recording.
+            ' init and rec_stop map to idle, and recording and rec_wait map to recording.
             ' Every other state, including error values, maps to _stop.
             Select Case loggerStatus
-                Case ClassLR5000Info.enumLR5000Status.idle, ClassLR5000Info.enumLR5000Status.idle_recorded
+                Case ClassLR5000Info.enumLR5000Status.init, ClassLR5000Info.enumLR5000Status.rec_stop
                     recordStatus = ClassLR5000Info.enumRecStatus.idle
-                Case ClassLR5000Info.enumLR5000Status.recording, ClassLR5000Info.enumLR5000Status.wait_trigger
+                Case ClassLR5000Info.enumLR5000Status.recording, ClassLR5000Info.enumLR5000Status.rec_wait
                     recordStatus = ClassLR5000Info.enumRecStatus.recording
                 Case Else
                     recordStatus = ClassLR5000Info.enumRecStatus._stop
@@ -326,12 +325,12 @@ Partial Friend Class ClassLR5000CommManager
             result = clsLR5000Manager.AnalyzeReceiveData(CType(RecvObj, ClassLR5000Packet.ApplicationPacket), recvStatus)
             If Not (recvStatus = ClassCommManager.CommStatus.COMM_OK AndAlso result IsNot Nothing) Then Return recvStatus
             If result.GetType IsNot GetType(ClassLR5000Info.enumLR5000Status) Then Return ClassCommManager.CommStatus.FORMAT_ERROR
-            ' Unlike Recv_LR5000RecordStatus, idle_recorded is not listed here, so it maps to
+            ' Unlike Recv_LR5000RecordStatus, rec_stop is not listed here, so it maps to
             ' _stop.
             Select Case CType(result, ClassLR5000Info.enumLR5000Status)
-                Case ClassLR5000Info.enumLR5000Status.recording, ClassLR5000Info.enumLR5000Status.wait_trigger
+                Case ClassLR5000Info.enumLR5000Status.recording, ClassLR5000Info.enumLR5000Status.rec_wait
                     recInfo.RecStatus = ClassLR5000Info.enumRecStatus.recording
-                Case ClassLR5000Info.enumLR5000Status.idle
+                Case ClassLR5000Info.enumLR5000Status.init
                     recInfo.RecStatus = ClassLR5000Info.enumRecStatus.idle
                 Case Else
                     recInfo.RecStatus = ClassLR5000Info.enumRecStatus._stop

@@ -12,6 +12,8 @@ Partial Friend Class ClassLR5000CommManager
 
         Public Event Event_DriverConnectLR5000 As Event_DriverConnectLR5000EventHandler
         Public Event Event_CommCompleted As Event_CommCompletedEventHandler
+        Public Delegate Sub Event_DriverConnectLR5000EventHandler(ByVal a_info As ClassLR5000Info.InfoLR5000Base)
+        Public Delegate Sub Event_CommCompletedEventHandler(ByVal logger_serial As Integer, ByVal status As ClassCommManager.CommStatus)
 
 
 #Region "DeviceSearch"

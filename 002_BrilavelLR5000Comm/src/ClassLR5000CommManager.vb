@@ -12,6 +12,7 @@ Partial Class ClassLR5000CommManager
     ''' </summary>
     ''' <remarks></remarks>
     Friend Event Event_ReceiveCompleted As Event_ReceiveCompletedEventHandler
+    Friend Delegate Sub Event_ReceiveCompletedEventHandler(ByVal packet As ClassLR5000Packet.ApplicationPacket)
 
     Private DeviceList As List(Of ClassLR509xDevice)
     ''' <summary>
@@ -295,7 +296,7 @@ Partial Class ClassLR5000CommManager
                     ' Only units of kind LR5092 are recorded and reported; any other kind
                     ' found here is dropped.
                     Select Case infoLR5000Base.ModuleKind
-                        Case ClassLR5000Packet.LR5000Kind.LR5092
+                        Case Define.enumLR5000ModuleKind.LR5092
                             categoryList.Add(infoLR5000Base)
                             ''--- 見つかったデバイスはコレクションに保存
                             SyncLock DirectCast(infoLR5000BaseList, ICollection).SyncRoot

@@ -16,14 +16,14 @@ Public Class ClassLR5092
     ''' Parses a device setting file starting at byte 0. A wrong signature, wrong size or failed
     ''' import gives FORMAT_ERROR; setting is created only if Nothing.
     ''' </summary>
-    Public Shared Function ConvBytes2LR5000Settings(ByVal buf() As Byte, ByRef setting As Brilavel.LR5000.ClassLR5000Info.LR5000Settings) As ClassCommManager.CommStatus
+    Public Shared Function ConvBytes2LR5000Settings(ByVal buf() As Byte, ByRef setting As Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings) As ClassCommManager.CommStatus
         Dim file_version As Integer
         Dim module_kind As Integer
 
         Dim status As ClassCommManager.CommStatus = checkHeaderAndFileSize(buf, 0, True, file_version, module_kind)
         If status <> ClassCommManager.CommStatus.COMM_OK Then Return status
 
-        If setting Is Nothing Then setting = New Brilavel.LR5000.ClassLR5000Info.LR5000Settings()
+        If setting Is Nothing Then setting = New Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings()
         ' An existing setting is reused; Init gets the module kind from the header before the
         ' body is imported.
         setting.Init(CType(module_kind, Brilavel.LR5000.Lib.Define.enumLR5000ModuleKind))
@@ -35,7 +35,7 @@ Public Class ClassLR5092
         Return ClassCommManager.CommStatus.COMM_OK
     End Function
 
-    Public Shared Function ConvLR5000Settings2Bytes(ByVal a_setting As Brilavel.LR5000.ClassLR5000Info.LR5000Settings, ByRef buf() As Byte) As ClassCommManager.CommStatus
+    Public Shared Function ConvLR5000Settings2Bytes(ByVal a_setting As Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings, ByRef buf() As Byte) As ClassCommManager.CommStatus
         Dim len As Integer = SET_MIN_BYTES
         Dim ch_count As Integer = Brilavel.LR5000.Lib.Define.GetCHCount(a_setting.ModuleKind)
 
@@ -81,7 +81,7 @@ Public Class ClassLR5092
     ''' and 1 command byte. The set file places it at 32 and the record-setting file at 50; both
     ''' end at the next section.
     ''' </summary>
-    Private Shared Function makeModuleSettingBytes(ByVal a_setting As Brilavel.LR5000.ClassLR5000Info.LR5000Settings, _
+    Private Shared Function makeModuleSettingBytes(ByVal a_setting As Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings, _
                                                    ByRef buf() As Byte, _
                                                    ByVal a_offset As Integer) As Boolean
         Dim len As Integer = a_offset + SET_MODULE_SETTING_BYTES
@@ -141,8 +141,8 @@ Public Class ClassLR5092
     ''' 4-byte scaling values, 22 unit bytes, 4 alarm flags, two 2-byte AD values and two 4-byte
     ''' limits.
     ''' </summary>
-    Private Shared Function makeCHSettingBytes(ByVal a_setting As Brilavel.LR5000.ClassLR5000Info.LR5000Settings, _
-                                               ByVal a_ch_setting As Brilavel.LR5000.ClassLR5000Info.CHSetting, _
+    Private Shared Function makeCHSettingBytes(ByVal a_setting As Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings, _
+                                               ByVal a_ch_setting As Brilavel.LR5000.Comm.ClassLR5000Info.CHSetting, _
                                                ByRef buf() As Byte, _
                                                ByVal a_offset As Integer) As Boolean
 
@@ -263,8 +263,8 @@ Public Class ClassLR5092
     ''' </summary>
     Public Shared Function ConvRecSettingFile2Class(ByVal buf() As Byte, _
                                                     ByVal a_offset As Integer, _
-                                                    ByRef setting As Brilavel.LR5000.ClassLR5000Info.LR5000Settings, _
-                                                    ByRef recDataInfo As Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData) As ClassCommManager.CommStatus
+                                                    ByRef setting As Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings, _
+                                                    ByRef recDataInfo As Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData) As ClassCommManager.CommStatus
         Dim file_version As Integer
         Dim module_kind As Integer
         Dim status As ClassCommManager.CommStatus
@@ -272,7 +272,7 @@ Public Class ClassLR5092
         status = checkHeaderAndFileSize(buf, a_offset, False, file_version, module_kind)
         If status <> ClassCommManager.CommStatus.COMM_OK Then Return status
 
-        If recDataInfo Is Nothing Then recDataInfo = New Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData()
+        If recDataInfo Is Nothing Then recDataInfo = New Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData()
         With recDataInfo
             ' The record block runs StartTime at 32 (4 bytes), RecordID at 36, module kind at
             ' 42 and SerialNumber at 46, as written by makeLR5092RecordSettingHeaderByte.
@@ -283,7 +283,7 @@ Public Class ClassLR5092
         End With
 
 
-        If setting Is Nothing Then setting = New Brilavel.LR5000.ClassLR5000Info.LR5000Settings()
+        If setting Is Nothing Then setting = New Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings()
         setting.Init(CType(module_kind, Brilavel.LR5000.Lib.Define.enumLR5000ModuleKind))
         If setting.ImportFromLR5092SettingFile(buf, REC_SET_MODULE_SETTING_INDEX + a_offset) = False Then Return ClassCommManager.CommStatus.FORMAT_ERROR
 
@@ -292,7 +292,7 @@ Public Class ClassLR5092
 
     Public Shared Function ConvRecSettingFile2Class(ByVal buf() As Byte, _
                                                     ByVal a_offset As Integer, _
-                                                    ByRef recDataInfo As Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData) As ClassCommManager.CommStatus
+                                                    ByRef recDataInfo As Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData) As ClassCommManager.CommStatus
         Dim file_version As Integer
         Dim module_kind As Integer
         Dim status As ClassCommManager.CommStatus
@@ -300,7 +300,7 @@ Public Class ClassLR5092
         status = checkHeaderAndFileSize(buf, a_offset, False, file_version, module_kind)
         If status <> ClassCommManager.CommStatus.COMM_OK Then Return status
 
-        If recDataInfo Is Nothing Then recDataInfo = New Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData()
+        If recDataInfo Is Nothing Then recDataInfo = New Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData()
         With recDataInfo
             .StartTime = BitConverter.ToUInt32(buf, REC_SET_HEADER_BYTES + a_offset)
             .RecordID = buf(REC_SET_HEADER_BYTES + a_offset + 4)
@@ -361,26 +361,26 @@ Public Class ClassLR5092
     Private Const REC_DATA_MIN_BYTES As Integer = REC_DATA_1st_HEADER_SIZE + REC_DATA_2nd_HEADER_SIZE
 
     Public Shared Function ConvRecDataFile2InfoClass(ByVal buf() As Byte, _
-                                                     ByRef recDataInfo As Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData) As ClassCommManager.CommStatus
+                                                     ByRef recDataInfo As Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData) As ClassCommManager.CommStatus
         Return convRecDataFile2Class_Sub(buf, True, recDataInfo, Nothing)
     End Function
 
     Public Shared Function ConvRecDataFile2Class(ByVal buf() As Byte, _
-                                                 ByRef recDataInfo As Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData, _
-                                                 ByRef receivedRecordData As Brilavel.LR5000.ClassLR5000Info.ClassRecvedRecordData) As ClassCommManager.CommStatus
+                                                 ByRef recDataInfo As Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData, _
+                                                 ByRef receivedRecordData As Brilavel.LR5000.Comm.ClassLR5000Info.ClassRecvedRecordData) As ClassCommManager.CommStatus
         Return convRecDataFile2Class_Sub(buf, False, recDataInfo, receivedRecordData)
     End Function
 
     Private Shared Function convRecDataFile2Class_Sub(ByVal buf() As Byte, _
                                                      ByVal a_fInfoOnly As Boolean, _
-                                                     ByRef recDataInfo As Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData, _
-                                                     ByRef receivedRecordData As Brilavel.LR5000.ClassLR5000Info.ClassRecvedRecordData) As ClassCommManager.CommStatus
+                                                     ByRef recDataInfo As Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData, _
+                                                     ByRef receivedRecordData As Brilavel.LR5000.Comm.ClassLR5000Info.ClassRecvedRecordData) As ClassCommManager.CommStatus
 
         If buf.Length < REC_DATA_MIN_BYTES Then Return ClassCommManager.CommStatus.FORMAT_ERROR
         If buf(0) <> CByte(Asc("L"c)) OrElse buf(1) <> CByte(Asc("R"c)) Then Return ClassCommManager.CommStatus.FORMAT_ERROR
         If buf(2) <> CByte(Asc("1"c)) OrElse buf(3) <> CByte(Asc("1"c)) Then Return ClassCommManager.CommStatus.FORMAT_ERROR
 
-        Dim info As New Brilavel.LR5000.ClassLR5000Info.InfoRecBase()
+        Dim info As New Brilavel.LR5000.Comm.ClassLR5000Info.InfoRecBase()
         With info
             .RecordID = recDataInfo.RecordID
             .StartTime = recDataInfo.StartTime
@@ -431,7 +431,7 @@ Public Class ClassLR5092
     ''' <summary>
     ''' Returns 224 bytes for one channel or 338 for two, or an empty array if any part fails.
     ''' </summary>
-    Public Shared Function MakeLR5092RecordSettingBytes(ByVal a_startTime As DateTime, ByVal a_recordID As Byte, ByVal a_setting As Brilavel.LR5000.ClassLR5000Info.LR5000Settings) As Byte()
+    Public Shared Function MakeLR5092RecordSettingBytes(ByVal a_startTime As DateTime, ByVal a_recordID As Byte, ByVal a_setting As Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings) As Byte()
         Dim ch_count As Integer = Brilavel.LR5000.Lib.Define.GetCHCount(a_setting.ModuleKind)
         Dim len As Integer = REC_SET_MIN_BYTES
         If ch_count = 2 Then len += ClassLR5092.REC_SET_CH_SETTING_BYTES
@@ -456,7 +456,7 @@ Public Class ClassLR5092
     ''' Fills the 32-byte header and the 18-byte record block at 32..49; the module block from
     ''' 50 is left to makeModuleSettingBytes.
     ''' </summary>
-    Private Shared Function makeLR5092RecordSettingHeaderByte(ByRef buf() As Byte, ByVal a_startTime As DateTime, ByVal a_recordID As Byte, ByVal a_setting As Brilavel.LR5000.ClassLR5000Info.LR5000Settings) As ClassCommManager.CommStatus
+    Private Shared Function makeLR5092RecordSettingHeaderByte(ByRef buf() As Byte, ByVal a_startTime As DateTime, ByVal a_recordID As Byte, ByVal a_setting As Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings) As ClassCommManager.CommStatus
         Dim len As Integer = REC_SET_HEADER_BYTES + REC_SET_MODULE_SETTING_BYTES
         If buf.Length < len Then ReDim buf(len - 1)
 
@@ -516,7 +516,7 @@ Public Class ClassLR5092
     ''' Builds an "LR11" data file: a 32-byte header followed by every RecordData value as a
     ''' 2-byte Int16. An empty list gives the bare 32 bytes with zero times.
     ''' </summary>
-    Public Shared Function MakeLR5092RecordDataFileBytes(ByVal a_RecDataList As List(Of ClassLR5000Info.ClassRecvedRecordData), ByVal a_setting As Brilavel.LR5000.ClassLR5000Info.LR5000Settings) As Byte()
+    Public Shared Function MakeLR5092RecordDataFileBytes(ByVal a_RecDataList As List(Of ClassLR5000Info.ClassRecvedRecordData), ByVal a_setting As Brilavel.LR5000.Comm.ClassLR5000Info.LR5000Settings) As Byte()
         'データは受信時と同じように0番から並んでいるがタイマーNG等があった場合は
         '記録設定に合わせて0番を空白にしnN番目にデータが入っている
 
@@ -533,7 +533,7 @@ Public Class ClassLR5092
             data_kind = ch_count
             If a_setting.RecMode = 1 Then data_kind *= 4
 
-            For Each info As Brilavel.LR5000.ClassLR5000Info.ClassRecvedRecordData In a_RecDataList
+            For Each info As Brilavel.LR5000.Comm.ClassLR5000Info.ClassRecvedRecordData In a_RecDataList
                 'データ値...組が基本 常に2の倍数    1つの単位は組(CH1とCH2のデータのセット)
                 '　　      CH1のみ、CH2のみ時は0。モジュール仕様で同時記録と異なる
                 '　　      同時記録の場合、記録できない組があった時、記録データは0で置き換える
@@ -590,7 +590,7 @@ Public Class ClassLR5092
         'キャラクタ記録データブロックを含んでいるクラスは既に記録データを開始順に並べているので先頭にあるものを使う
         offset = 16 * 2
         Dim bytes2() As Byte
-        For Each info As Brilavel.LR5000.ClassLR5000Info.ClassRecvedRecordData In a_RecDataList
+        For Each info As Brilavel.LR5000.Comm.ClassLR5000Info.ClassRecvedRecordData In a_RecDataList
             Dim RecordData() As Int16 = info.RecordData
             For i As Integer = 0 To RecordData.Length - 1
                 bytes2 = BitConverter.GetBytes(RecordData(i))
@@ -863,9 +863,9 @@ Public Class ClassLR5092
         ''' <summary>
         ''' Each data file becomes one entry in list order, with RecordTimeCount left at 0.
         ''' </summary>
-        Public ReadOnly Property infoLR5092RecData() As Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData
+        Public ReadOnly Property infoLR5092RecData() As Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData
             Get
-                Dim info As New Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData()
+                Dim info As New Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData()
 
                 With info
                     .ModuleKind = _recStartFolder.ModuleKind
@@ -1184,9 +1184,9 @@ Public Class ClassLR5092
         ''' <summary>
         ''' Always yields a single entry for this file.
         ''' </summary>
-        Public ReadOnly Property infoLR5092RecData() As Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData
+        Public ReadOnly Property infoLR5092RecData() As Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData
             Get
-                Dim info As New Brilavel.LR5000.ClassLR5000Info.InfoLR5092RecData()
+                Dim info As New Brilavel.LR5000.Comm.ClassLR5000Info.InfoLR5092RecData()
                 With info
                     .ModuleKind = Me.ModuleKind
                     .SerialNumber = Me.SerialNumber

@@ -620,20 +620,20 @@ Pos2:
 
         'Broadcastを拾う
         Select Case tempPacket.PacketKind
-            Case ClassLR5000Packet.ApplicationPacket.enumPacketKind.BinaryXX
+            Case ClassLR5000Packet.ApplicationPacket.enumPacketKind.DeviceSearchResponse
                 ' Only the low 30 bits of the source address take part in the match.
                 If (tempPacket.DS_DestinationAddress = (_sourceAddress And &H3FFFFFFF)) Then
                     Return tempPacket
                 End If
-            Case ClassLR5000Packet.ApplicationPacket.enumPacketKind.Binary10
-                ' A Binary10 reply is accepted only if its first data byte equals byte 5 of the
+            Case ClassLR5000Packet.ApplicationPacket.enumPacketKind.NormalCommandResponse
+                ' A normal response is accepted only if its first data byte equals byte 5 of the
                 ' last sent frame.
                 If (SendFrame(5) = tempPacket.ApplicationData(0)) Then
                     Return tempPacket
                 End If
-            Case ClassLR5000Packet.ApplicationPacket.enumPacketKind.Binary08
-                ' Any Binary08 frame switches the request into binary mode. Once a binary error is
-                ' set, further Binary08 frames are dropped.
+            Case ClassLR5000Packet.ApplicationPacket.enumPacketKind.BinaryResponse
+                ' Any binary response frame switches the request into binary mode. Once a binary error is
+                ' set, further binary response frames are dropped.
                 If (a_request.fBinaryMode = False) Then a_request.fBinaryMode = True
                 If (a_request.fBinaryDataError) Then GoTo Pos_ReceivedOK
                 If (IsSequentialNumberOK(a_request.SequentialNumber, tempPacket.SequentialNumber) = False) Then

@@ -72,12 +72,12 @@ Partial Friend Class ClassLR5000CommManager
 			ByVal a_CancelFunction As ClassCommManager.Delegate_IsCancelFunction _
 		) As ClassCommManager.CommStatus
 			Dim fileinfo As ClassLR5092.ClassLR5092_FirmRecDataInfo = New ClassLR5092.ClassLR5092_FirmRecDataInfo
-			Dim recID As Byte() = Tool.Integer2Byte(a_recID)
-			Dim recTime As Byte() = Tool.To2300Time(a_recordStartTime)
-			Dim StartTime As Byte() = Tool.To2300Time(a_startTime)
+			Dim recID As Byte = Tool.Integer2Byte(a_recID)
+			Dim recTime As UInteger = Tool.To2300Time(a_recordStartTime)
+			Dim StartTime As UInteger = Tool.To2300Time(a_startTime)
 			' The end of the requested range is the PC's current local time at the moment of the
 			' call.
-			Dim en As Byte() = Tool.To2300Time(Now)
+			Dim en As UInteger = Tool.To2300Time(Now)
 			fileinfo.SetCommand_GetRecFile(a_SDCard, a_ModuleKind, a_LR5000SerialNumber, recID, recTime, StartTime, en)
 			Dim send_args As ClassSendArgsLR5000 = ModuleMakePacket.MakeLR5092_FileQuery(fileinfo)
 
