@@ -306,6 +306,7 @@ Public Class ExternalApp
         '
         '外部アプリケーションプロセスの終了
         CloseProcess()
+        RaiseEventAppExited()
     End Sub
 
 #End Region
