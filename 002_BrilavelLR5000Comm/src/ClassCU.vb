@@ -250,7 +250,7 @@ Public Class ClassCU
 			Dim b_writer As BinaryWriter
 
 			Try
-				f_stream = File.OpenWrite(a_file_name_full_path)
+				f_stream = File.Create(a_file_name_full_path)
 			Catch ex As System.Exception
 				Throw New System.SystemException(ex.Message, ex)
 			End Try
@@ -913,9 +913,8 @@ Public Class ClassCU
 				If Bytes Is Nothing Then
 					Return String.Empty
 				Else
-					' TrimEnd with an empty array trims white space only, so zero characters stay
-					' in the result.
-					Return Text.Encoding.GetEncoding("Shift_JIS").GetString(Bytes).TrimEnd(New [Char]() {})
+					' The zero padding of the field is trimmed with the white space.
+					Return Text.Encoding.GetEncoding("Shift_JIS").GetString(Bytes).TrimEnd(ChrW(0)).TrimEnd(New [Char]() {})
 				End If
 			End Function
 

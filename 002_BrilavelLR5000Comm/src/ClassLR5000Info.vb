@@ -1032,7 +1032,6 @@ ERR_ALARM_SETTING:
                 ' exponent and unit of the current range.
                 Me.CH1.InitRangeSetting(CType(Me.ModuleKind, Define.enumLR5000ModuleKind), Me.CH1.Range)
                 conv2IniCHHeader(ret, offset, itemNumber, Me.CH1, Me.CH1_Comment)
-                itemNumber += CType(1, UInt16)
             End If
 
             If Me.CH2.Enabled Then
