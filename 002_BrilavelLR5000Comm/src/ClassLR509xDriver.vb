@@ -43,6 +43,7 @@ Friend Class ClassLR509xDriver
     Dim SendFrameBytes As Int32
 
     Public WriteReadTime_us As Int64    'デバッグ用
+    Dim WriteTimestamp As Int64         '最後に書き込んだ時刻(Stopwatch)
 
     ''' <summary>別スレッドを開始する</summary>
     Private Sub ThreadStart()
@@ -294,6 +295,7 @@ Friend Class ClassLR509xDriver
                                 If (packetReceive Is Nothing) = False Then
                                     '解釈成功
                                     Threading.Thread.VolatileWrite(LastReceiveTime_Ticks, Now.Ticks)
+                                    WriteReadTime_us = (Stopwatch.GetTimestamp() - WriteTimestamp) * 1000000 \ Stopwatch.Frequency
                                     current_request.fReceiveCompleted = True
                                     ' A continuation frame leaves the request open. The next pass
                                     ' sends an Ack instead of the request, in the LR5092 form when
@@ -390,6 +392,7 @@ WalkThrough:
             Next
             Debug.Print("{0} {1}Byte送信:{2}", Now.ToString("HH:mm:ss.ff"), bytes_written.ToString, strBytes)
         End If
+        WriteTimestamp = Stopwatch.GetTimestamp()
         With request
             status = ModuleUSBExpress.SI_Write(hUSBDevice, .SendData(0), .SendBytes, bytes_written, 0)
         End With
