@@ -13,8 +13,9 @@
  *                                                      the logger behind the last unit
  *   record id=1 start=2025-06-01T08:00:00 interval=60 samples=100 values=250,600
  *                                                      a record held by the last logger
- *   stored kind=100 serial=500001 id=1 start=... interval=60 samples=100 values=...
+ *   stored kind=100 serial=500001 id=1 start=... interval=60 samples=100 values=... collected=...
  *                                                      a record held by the last LR5092 unit
+ * Records are listed newest first. A setting slot outside 1 to 16 is refused.
  *   u391x model=3913 serial=123456                     a 391x unit (HiUsbB MakeUSBList)
  *
  * Logger kinds are the numbers of Brilavel.LR5000.Lib.Define (LR5001 = 100 ... LR5049 = 109);
@@ -150,6 +151,8 @@ static void putf(uint8_t *p, float f) { uint32_t v; memcpy(&v, &f, 4); put32(p, 
 
 /* ---------- device file ---------- */
 
+static const uint32_t INTERVALS[] = {1, 2, 5, 10, 15, 20, 30, 60, 120, 300, 600, 900, 1200, 1800, 3600, 86400};
+
 static int channels_of(int kind) { return kind == 100 || kind == 102 || kind == 107 ? 2 : 1; }
 static int sb_len(int channels) { return 60 + 114 * channels; }
 
@@ -207,6 +210,11 @@ static void parse_record(const char *line, Record *r, int kind, int32_t serial, 
     }
     if (sb)
         memcpy(r->sb, sb, SB_MAX);
+    for (int c = 0; c < 16; c++)
+        if (INTERVALS[c] == r->interval)
+            r->sb[44] = (uint8_t)c;
+    const char *col = word(line, "collected");
+    r->collectedTime = col ? parse_time(col) : 0;
 }
 
 static Unit *unit_by_serial(const char *serial)
@@ -422,8 +430,6 @@ static void binary(Unit *u, uint8_t a, const uint8_t *data, size_t n)
 }
 
 /* ---------- records ---------- */
-
-static const uint32_t INTERVALS[] = {1, 2, 5, 10, 15, 20, 30, 60, 120, 300, 600, 900, 1200, 1800, 3600, 86400};
 
 static int items_per_step(const Record *r)
 {
@@ -839,12 +845,15 @@ static void unit_command(Unit *u, uint8_t echo, const uint8_t *p, size_t n)
         reply(u, A, echo, u->comment, 42);
         break;
     case 0x30:
-        if (n >= 1 && p[0] >= 1 && p[0] <= 16) {
-            free(u->slot[p[0]]);
-            u->slot[p[0]] = malloc(n);
-            memcpy(u->slot[p[0]], p + 1, n - 1);
-            u->slotLen[p[0]] = (int)n - 1;
+        if (n < 1 || p[0] < 1 || p[0] > 16) {
+            out[0] = 1;     /* no such slot: refused */
+            reply(u, A, echo, out, 1);
+            break;
         }
+        free(u->slot[p[0]]);
+        u->slot[p[0]] = malloc(n);
+        memcpy(u->slot[p[0]], p + 1, n - 1);
+        u->slotLen[p[0]] = (int)n - 1;
         ack(u, A, echo);
         break;
     case 0x34: {

@@ -20,7 +20,7 @@ Public Class DeviceFixture
         "record id=2 start=2025-06-02T00:00:00 interval=1 samples=3000 values=100,200,300" & vbLf &
         "record id=1 start=2025-06-01T08:00:00 interval=60 samples=30 values=250,600" & vbLf &
         "stored kind=100 serial=500001 id=1 start=2025-06-01T08:00:00 interval=60 samples=30 values=250,600" & vbLf &
-        "stored kind=100 serial=500001 id=2 start=2025-06-02T00:00:00 interval=1 samples=3000 values=11,22" & vbLf &
+        "stored kind=100 serial=500001 id=2 start=2025-06-02T00:00:00 interval=1 samples=3000 values=11,22 collected=2025-06-03T00:00:00" & vbLf &
         "stored kind=104 serial=500009 id=5 start=2025-05-01T00:00:00 interval=10 samples=6 values=7" & vbLf &
         LR5091Lines
 

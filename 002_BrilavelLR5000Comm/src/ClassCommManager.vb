@@ -552,7 +552,7 @@ Public Class ClassCommManager
         Dim i As ClassLR5000CommManager.ClassLR509xDevice
         i = Me.getLR509x(a_iSerialNumber)
         If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000MonitorValue(moni, a_fSync, Nothing)
+        Return i.Recv_LR5000MonitorValue(moni, a_fSync, a_CallBackFunction)
     End Function
 
 #Region "データ解析関数への橋渡し"
@@ -895,7 +895,7 @@ Public Class ClassCommManager
         lr509xObject = Me.getLR509x(a_iSerialNumber)
         If lr509xObject Is Nothing Then Return CommStatus.NOT_EXIST
 
-        lr509xObject.Recv_LR5092RecordData(a_SDCard, a_ModuleKind, a_LR5000SerialNumber, a_recID, a_recordStartTime, a_startTime, a_CallBackFunction, a_CancelFunction)
+        Return lr509xObject.Recv_LR5092RecordData(a_SDCard, a_ModuleKind, a_LR5000SerialNumber, a_recID, a_recordStartTime, a_startTime, a_CallBackFunction, a_CancelFunction)
     End Function
 
     'LR5092レコード設定コマンド

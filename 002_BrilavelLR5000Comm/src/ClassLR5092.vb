@@ -889,7 +889,7 @@ Public Class ClassLR5092
                         .CollectedLastTime = 0
                         .CollectedTime = rec_file_folder.CollectedTime
 
-                        If collected_time < .CollectedLastTime Then collected_time = .CollectedLastTime
+                        If collected_time < .CollectedTime Then collected_time = .CollectedTime
                     End With
                     info.InfoRecoedDataList.Add(rec_info)
                 Next
@@ -1208,7 +1208,7 @@ Public Class ClassLR5092
                     .CollectedLastTime = 0
                     .CollectedTime = Me.CollectedTime
 
-                    If collected_time < .CollectedLastTime Then collected_time = .CollectedLastTime
+                    If collected_time < .CollectedTime Then collected_time = .CollectedTime
 
                 End With
                 info.InfoRecoedDataList.Add(rec_info)

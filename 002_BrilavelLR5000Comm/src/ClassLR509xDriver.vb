@@ -206,10 +206,11 @@ Friend Class ClassLR509xDriver
                     current_request.fSendCompleted = True
                 End If
 
-                ' Send-only requests complete right after the write with COMM_OK.
+                ' Send-only requests complete right after the write with COMM_OK and no packet.
                 If current_request.fSendOnly Then
                     'データ書き込み完了時の処理(コマンド送信のみ)
                     Status = ClassCommManager.CommStatus.COMM_OK
+                    packetReceive = Nothing
                     current_request.fCompleted = True
 
                 Else
