@@ -429,6 +429,25 @@ static void binary(Unit *u, uint8_t a, const uint8_t *data, size_t n)
     send_group(u);
 }
 
+/* Inspection: [echo, sub, 00], none for sub FF. Memory read: the bytes (addr + i) & FF. */
+static void factory(Unit *u, uint8_t a, uint8_t echo, const uint8_t *p, size_t n)
+{
+    if ((echo & 0xFC) == 0xC0) {
+        uint8_t out[2] = {n ? p[0] : 0, 0};
+        if (out[0] != 0xFF)
+            reply(u, a, echo, out, 2);
+        return;
+    }
+    uint32_t addr = n >= 8 ? get32(p) : 0, len = n >= 8 ? get32(p + 4) : 0;
+    if (len > 1 << 20)
+        len = 1 << 20;
+    uint8_t *buf = malloc(len + 1);
+    for (uint32_t i = 0; i < len; i++)
+        buf[i] = (uint8_t)(addr + i);
+    binary(u, a, buf, len);
+    free(buf);
+}
+
 /* ---------- records ---------- */
 
 static int items_per_step(const Record *r)
@@ -643,23 +662,9 @@ static void logger_command(Unit *u, Logger *g, uint8_t echo, const uint8_t *p, s
         break;
     }
     case 0xC0:
-        if (n && p[0] == 0xFF)
-            break;
-        out[0] = n ? p[0] : 0;
-        out[1] = 0;
-        reply(u, A, echo, out, 2);
+    case 0xC4:
+        factory(u, A, echo, p, n);
         break;
-    case 0xC4: {
-        uint32_t addr = n >= 8 ? get32(p) : 0, len = n >= 8 ? get32(p + 4) : 0;
-        if (len > 1 << 20)
-            len = 1 << 20;
-        uint8_t *buf = malloc(len + 1);
-        for (uint32_t i = 0; i < len; i++)
-            buf[i] = (uint8_t)(addr + i);
-        binary(u, A, buf, len);
-        free(buf);
-        break;
-    }
     case 0xCC:
         break;
     case 0xD4:
@@ -902,23 +907,9 @@ static void unit_command(Unit *u, uint8_t echo, const uint8_t *p, size_t n)
         reply(u, A, echo, out, 4);
         break;
     case 0xC0:
-        if (n && p[0] == 0xFF)
-            break;
-        out[0] = n ? p[0] : 0;
-        out[1] = 0;
-        reply(u, A, echo, out, 2);
+    case 0xC4:
+        factory(u, A, echo, p, n);
         break;
-    case 0xC4: {
-        uint32_t addr = n >= 8 ? get32(p) : 0, len = n >= 8 ? get32(p + 4) : 0;
-        if (len > 1 << 20)
-            len = 1 << 20;
-        uint8_t *buf = malloc(len + 1);
-        for (uint32_t i = 0; i < len; i++)
-            buf[i] = (uint8_t)(addr + i);
-        binary(u, A, buf, len);
-        free(buf);
-        break;
-    }
     case 0xD4:
         u->nstore = 0;
         for (int s = 1; s <= 16; s++) {
