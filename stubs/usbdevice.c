@@ -69,7 +69,7 @@ typedef struct {
     int64_t clock;
     uint8_t comment[42];
     uint32_t baseFlags;
-    int32_t idnSerial, irdaTimeout;
+    int32_t idnSerial;
     uint8_t sd;
     uint8_t *slot[17];
     int slotLen[17];
@@ -891,12 +891,6 @@ static void unit_command(Unit *u, uint8_t echo, const uint8_t *p, size_t n)
             unit_file(u, &q);
         break;
     }
-    case 0x70:
-    case 0x8C:
-        if (n >= 4)
-            u->irdaTimeout = (int32_t)get32(p);
-        ack(u, A, echo);
-        break;
     case 0x80:
         if (n >= 8)
             u->baseFlags = get32(p + 4);
@@ -925,7 +919,7 @@ static void unit_command(Unit *u, uint8_t echo, const uint8_t *p, size_t n)
             u->baseFlags = (u->baseFlags & ~1u) | (p[4] == 1);
         }
         break;
-    default: /* 0xD0 reset */
+    default: /* 0xD0 reset, 0x70/0x8C IrDA timeout */
         ack(u, A, echo);
         break;
     }
