@@ -285,7 +285,8 @@ Public Class DeviceJobTests
     <Fact>
     Public Sub FactoryAdjustment()
         Assert.Equal(CommStatus.COMM_OK, m.Send_LR5000FactAdjustModeCommand(1, Logger91, True, Nothing, Nothing))
-        ' Mode 2 is send-only: it completes with no packet.
+        ' Mode 2 is send-only: it completes with no packet, and the synchronous call returns the send status.
+        Assert.Equal(CommStatus.COMM_OK, m.Send_LR5000FactAdjustModeCommand(2, Logger91, True, Nothing, Nothing))
         Dim c As New Calls()
         Assert.Equal(CommStatus.COMM_OK, m.Send_LR5000FactAdjustModeCommand(2, Logger91, False, AddressOf c.Callback, Nothing))
         Assert.Equal(CommStatus.COMM_OK, c.Wait(10))

@@ -411,13 +411,9 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
             ' CommRequestJob. The callback is used only when a_fSync is False.
             If a_fSync Then
                 Dim status_ As ClassCommManager.CommStatus = syncSendJob(CmdArgs, timeoutDefault)
-                If status_ <> ClassCommManager.CommStatus.COMM_OK Then Return status_
+                ' In BASE mode no reply comes: the send status is returned before any reply is analysed.
+                If status_ <> ClassCommManager.CommStatus.COMM_OK OrElse a_mode = enumProgramMode.BASE Then Return status_
                 Dim Data As Object = clsLR5000Manager.AnalyzeReceiveData(CType(RecvObj, ClassLR5000Packet.ApplicationPacket), status_)
-                ' In BASE mode the parse status is returned as it is, without looking at the reply
-                ' content.
-                If a_mode = enumProgramMode.BASE Then
-                    Return status_
-                End If
 
                 If status_ <> ClassCommManager.CommStatus.COMM_OK OrElse Data Is Nothing Then
                     Debug.Print(Now.ToString("HH:mm:ss.ff") & ",Send_LR5000FactAdjustModeCommand," & status_.ToString)
