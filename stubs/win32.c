@@ -1,6 +1,6 @@
 /*
- * Stand-in for the Windows DLLs that the Lib part calls: user32.dll (PeekMessage,
- * TranslateMessage, DispatchMessage, IsIconic, ShowWindowAsync, SetForegroundWindow),
+ * Stand-in for the Windows DLLs that the Lib part calls: user32.dll (PeekMessageA,
+ * TranslateMessage, DispatchMessageA, IsIconic, ShowWindowAsync, SetForegroundWindow),
  * shell32.dll (ShellExecuteA) and hhctrl.ocx (HtmlHelpA). BrilavelLR5000Lib.dll.config maps
  * those DLL names to this library under Mono. A library has no message queue or windows here.
  */
@@ -8,9 +8,9 @@
 #include <sys/stat.h>
 
 /* No message is ever pending. */
-int PeekMessage(void *msg, int hwnd, int min, int max, int remove) { return 0; }
+int PeekMessageA(void *msg, int hwnd, int min, int max, int remove) { return 0; }
 int TranslateMessage(void *msg) { return 0; }
-int DispatchMessage(void *msg) { return 0; }
+int DispatchMessageA(void *msg) { return 0; }
 
 /* No window is minimized; bringing one forward succeeds. */
 int IsIconic(void *hwnd) { return 0; }

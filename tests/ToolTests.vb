@@ -39,6 +39,7 @@ Public Class ToolTests
         Assert.Equal("2", sA)
         Assert.Equal("3", sB)
         Assert.False(Tool.ConvScalingStringAB("x", "3", "5", "9", 1D, 1D, sA, sB, dA, dB))
+        Assert.False(Tool.ConvScalingStringAB("3", "3", "5", "9", 1D, 1D, sA, sB, dA, dB))
         Dim y1 As Decimal, y2 As Decimal, s1 As String = "", s2 As String = ""
         Assert.True(Tool.ConvScalingCoefficientValue("2", "3", "1", "3", 1D, 1D, y1, y2, s1, s2))
         Assert.Equal("9", s2)

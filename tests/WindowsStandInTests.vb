@@ -20,18 +20,29 @@ Public Class WindowsStandInTests
 
     <Fact>
     Public Sub ExternalAppStartsReportsAndClosesAProgramAndTellsWhenItEnds()
-        Dim app As New ExternalApp("/bin/", "sleep")
-        Assert.True(app.OpenApp("30", False))
-        Assert.True(app.GetAppExist())
-        app.CloseApp()
-        Assert.False(app.GetAppExist())
-
+        ' The program writes a file when asked to close, so a kill shows as a missing file.
+        Dim closed As String = Path.Combine(Path.GetTempPath(), "lr-closed.txt")
+        File.Delete(closed)
+        Dim app As New ExternalApp("/bin/", "sh")
         Dim exited As New ManualResetEvent(False)
         AddHandler app.ApplicationExited, Sub(sender) exited.Set()
-        Assert.True(app.OpenApp("0.2", False))
+        Assert.True(app.OpenApp("-c ""trap 'echo closed > " & closed & "; kill $!; exit' TERM; sleep 30 & wait""", False))
+        Assert.True(app.GetAppExist())
+        Thread.Sleep(300)
+        app.CloseApp()
+        Assert.True(exited.WaitOne(10000))
+        Assert.False(app.GetAppExist())
+        Assert.Equal("closed", File.ReadAllText(closed).Trim())
+
+        exited.Reset()
+        Assert.True(app.OpenApp("-c ""sleep 0.2""", False))
         Assert.True(exited.WaitOne(10000))
         Assert.False(app.GetAppExist())
         app.Dispose()
+
+        Dim missing As New ExternalApp("/bin/", "lr-no-such-program")
+        Assert.Throws(Of Exception)(Function() missing.OpenApp("", False))
+        Assert.False(missing.GetAppExist())
     End Sub
 
     <Fact>

@@ -146,8 +146,9 @@ Public Class ExternalApp
 
             ' Splits a full path into folder and file name. Example: "C:\Tools\app.exe" gives
             ' AppPath "C:\Tools\" and AppName "app.exe". A bare "app.exe" has an empty folder,
-            ' so AppPath becomes "\".
-            AppPath = Path.GetDirectoryName(app_name) & "\"
+            ' so AppPath stays "" and the current folder is used.
+            AppPath = Path.GetDirectoryName(app_name)
+            If (AppPath <> "") Then AppPath &= "\"
             AppName = Path.GetFileName(app_name)
         End If
     End Sub
@@ -218,7 +219,8 @@ Public Class ExternalApp
         Catch ex As Exception
 
             ' Callers receive a plain Exception carrying only the message. The original
-            ' exception type and stack trace are not kept.
+            ' exception type and stack trace are not kept, and no program is held.
+            CloseProcess()
             Throw New Exception(ex.Message)
 
         End Try
@@ -244,6 +246,9 @@ Public Class ExternalApp
             '
             hProcess.Kill()
 
+        Else
+            ' The program accepted the close request, and hProcess_Exited releases it when it ends.
+            Return
         End If
 
         '外部アプリケーションのインスタンス hProcess の不要となったリソースを解放し、
@@ -256,7 +261,7 @@ Public Class ExternalApp
 #Region "プロセスの破棄"
     ''' <summary>
     ''' This always ends with hProcess cleared, whether or not the program was still running. It
-    ''' runs from CloseApp, Dispose and the Exited handler.
+    ''' runs from CloseApp, Dispose, a failed OpenApp and the Exited handler.
     ''' </summary>
     Private Sub CloseProcess()
 

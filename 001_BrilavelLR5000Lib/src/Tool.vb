@@ -1,7 +1,7 @@
 Public Module Tool
     ''' <summary>
-    ''' Shared by every conversion in this module. CheckCommentString depends on its default "?"
-    ''' replacement for unmappable characters.
+    ''' Shared by every conversion in this module. CheckCommentString compares each character's
+    ''' round trip through it.
     ''' </summary>
     Public SJIS_Encording As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_JIS")
 
@@ -127,7 +127,7 @@ Public Module Tool
     'Microsoft.VisualBasic.Forms.Application.DoEvents();が完全解決できてないため
     '仕方なくWindowsAPIを使用して実現
     Private Declare Function PeekMessage Lib "user32.dll" _
-   Alias "PeekMessage" (ByRef lpMsg As MSG, _
+   Alias "PeekMessageA" (ByRef lpMsg As MSG, _
    ByVal hwnd As Integer, ByVal wMsgFilterMin As Integer, _
    ByVal wMsgFilterMax As Integer, _
    ByVal wRemoveMsg As PeekMsgOption) As Boolean
@@ -138,12 +138,12 @@ Public Module Tool
     Private Declare Function TranslateMessage Lib "user32.dll" _
      Alias "TranslateMessage" (ByRef lpMsg As MSG) As Boolean
     Private Declare Function DispatchMessage Lib "user32.dll" _
-      Alias "DispatchMessage" (ByRef lpMsg As MSG) As Integer
+      Alias "DispatchMessageA" (ByRef lpMsg As MSG) As Integer
     Public Structure MSG
-        Public HWnd As Integer
+        Public HWnd As IntPtr
         Public Msg As Integer
-        Public WParam As Integer
-        Public LParam As Integer
+        Public WParam As IntPtr
+        Public LParam As IntPtr
         Public Time As Integer
         Public Pt As POINTAPI
     End Structure
@@ -248,10 +248,9 @@ Public Module Tool
 
             Dim testString As String = SJIS_Encording.GetString(sjisByte)
 
-            ' SJIS_Encording uses the replacement fallback, so any unmappable character comes
-            ' back as "?". A literal "?" has already been handled above, so reaching this test
-            ' with "?" always means the character has no Shift_JIS form.
-            If testString.Equals("?") Then
+            ' A character with no Shift_JIS form comes back as "?" or as a similar letter, so
+            ' any element that does not survive the round trip unchanged is reported.
+            If Not testString.Equals(oneChar) Then
                 If strNotSJISString.IndexOf(oneChar) < 0 Then
                     strNotSJISString = strNotSJISString + "「" + oneChar + "」"
                 End If
@@ -329,6 +328,10 @@ Public Module Tool
 
         If y1 = y2 Then
             A = CType(1, Decimal)
+        ElseIf x1 = x2 Then
+            stringA = ""
+            stringB = ""
+            Return False
         Else
             A = ((y2 - y1) * scaling_exp) / ((x2 - x1) * base_exp)
         End If
