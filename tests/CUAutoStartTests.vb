@@ -33,6 +33,14 @@ Public Class CUAutoStartTests
             Threading.Thread.Sleep(4000)
             Assert.Single(cuProcesses())
             Assert.Equal({"/LR5000"}, File.ReadAllLines(argsFile))
+            ' Unplugged after the CU was closed, then plugged again: the CU starts again.
+            For Each p As Process In cuProcesses()
+                p.Kill()
+            Next
+            File.WriteAllText(dev.DeviceFile, DeviceFixture.Devices)
+            Threading.Thread.Sleep(4000)
+            File.WriteAllText(dev.DeviceFile, with391x)
+            Assert.True(DeviceFixture.WaitFor(Function() cuProcesses().Length = 1, 20))
         Finally
             m.AutoStart391x = False
             m.Watch391xUSBEnabled = False

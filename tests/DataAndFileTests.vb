@@ -175,6 +175,9 @@ Public Class DataAndFileTests
         ' RecMode 0 keeps only instantaneous values.
         Assert.False(hlb.AddOneCH(hlbSetting(), hlbData({1, 2}), 1, ClassCU.enumItemKind.AVE, 1))
         Assert.False(hlb.WriteHLBFile(tempPath("none.hlb")))
+        ' A file that could not be read still takes a channel.
+        Dim unread As New ClassCU.ClassHLB(tempPath("missing.hlb"))
+        Assert.True(unread.AddOneCH(hlbSetting(), hlbData({1, 2}), 1, ClassCU.enumItemKind.INT, 1))
 
         Dim file As String = tempPath("b.hlb")
         Dim big As New ClassCU.ClassHLB()

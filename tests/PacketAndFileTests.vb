@@ -25,6 +25,14 @@ Public Class PacketAndFileTests
         Assert.False(driverFcsCheck(send.SendData, send.SendBytes))
     End Sub
 
+    <Fact>
+    Public Sub ATwoByteDisconnectIsParsedAndTheEndMarkerIsFoundWhereItStands()
+        Dim disconnect As New ClassLR5000Packet.ApplicationPacket({&H49, &H53}, 2)
+        Assert.Equal(ClassLR5000Packet.ApplicationPacket.enumPacketKind.DisconnectCommand, disconnect.PacketKind)
+        Assert.Equal(1, ClassSendArgsLR5000.IsCEEOF({1, &H7D, &HE1, 2, 3, 4}, 0, 6))
+        Assert.Equal(-1, ClassSendArgsLR5000.IsCEEOF({1, 2, 3}, 0, 3))
+    End Sub
+
     Private Shared Function twoChannelSetting() As LR5000Settings
         Dim setting As New LR5000Settings()
         setting.Init(enumLR5000ModuleKind.LR5001)

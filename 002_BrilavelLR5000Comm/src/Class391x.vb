@@ -303,6 +303,8 @@ Friend Class Class391x
                 rtn += makeSerialList(num)
                 Return rtn
             End If
+            ' No unit is attached, so one plugged in later counts as new.
+            OldSerialList.Clear()
         End If
 
 

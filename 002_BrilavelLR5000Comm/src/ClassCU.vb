@@ -205,6 +205,9 @@ Public Class ClassCU
 			If file_header Is Nothing Then
 				file_header = New ClassFileHeader
 			End If
+			If clsCH Is Nothing Then
+				clsCH = New List(Of ClassCH)
+			End If
 			'remove each exist ch
 			If CH_Exist(save_ch_number) Then
 				' Only the first channel with that number is removed.
@@ -1027,7 +1030,7 @@ Public Class ClassCU
 						bw.Write(v)
 					Next
 				Catch ex As System.Exception
-					Return False
+					Throw New System.SystemException(ex.Message, ex)
 				End Try
 				Return True
 			End Function

@@ -59,6 +59,7 @@ Friend Class ClassCommObject
             sendArgs.SendOnly = a_fSendOnly
             fSync = a_fSync
             CallBackFunction = a_CallBackFunction
+            IsCancelFunction = a_CancelFunction
             ' This is stored last, so a failure in any earlier step never leaves a partial request
             ' behind.
             clsSendArgs = sendArgs

@@ -77,7 +77,7 @@ Public Class ClassHrp2
             If hrp2_file_fullpath Is Nothing Then
                 Exit Sub
             End If
-            If Not IO.Path.GetExtension(hrp2_file_fullpath).Equals("hrp2", StringComparison.CurrentCultureIgnoreCase) Then Exit Sub
+            If Not IO.Path.GetExtension(hrp2_file_fullpath).Equals(".hrp2", StringComparison.CurrentCultureIgnoreCase) Then Exit Sub
 
             ' The record folder sits beside the project file and takes its name without extension,
             ' e.g. C:\data\rec1.hrp2 gives C:\data\rec1.
@@ -110,7 +110,7 @@ Public Class ClassHrp2
     Private Sub init(ByVal hrp_file_name_fullpath As String)
         ' Every failure below ends in init(). When this returns, either all steps succeeded or
         ' both paths and hrp2Info are Nothing.
-        If Not IO.Path.GetExtension(hrp_file_name_fullpath).Equals("hrp2", StringComparison.CurrentCultureIgnoreCase) Then
+        If Not IO.Path.GetExtension(hrp_file_name_fullpath).Equals(".hrp2", StringComparison.CurrentCultureIgnoreCase) Then
             init()
             Exit Sub
         End If

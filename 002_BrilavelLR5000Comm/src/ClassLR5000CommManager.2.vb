@@ -329,7 +329,7 @@ Partial Friend Class ClassLR5000CommManager
 
         If a_fForce Then
             SyncLock CType(DeviceList, ICollection).SyncRoot
-                If Me.infoLR5000BaseList.Count > 0 Then
+                If Me.DeviceList.Count > 0 Then
                     retCls = (Me.DeviceList.Item(0))
                 End If
             End SyncLock
@@ -566,8 +566,9 @@ Partial Friend Class ClassLR5000CommManager
     ''' <returns></returns>
     ''' <remarks></remarks>
     Private Function analyzeFactAdjustModeCommand(ByVal packet As ClassLR5000Packet.ApplicationPacket, ByRef comm_status As ClassCommManager.CommStatus) As Object
-        ' Anything but exactly two bytes with a zero second byte ends as FORMAT_ERROR.
-        If packet.ApplicationData.Length <> 2 OrElse packet.ApplicationData(1) <> &H0 Then
+        ' Anything but exactly two bytes ends as FORMAT_ERROR, and a nonzero second byte as
+        ' RECEIVE_ERROR_STATUS.
+        If packet.ApplicationData.Length <> 2 Then
             Debug.Print(Now.ToString("HH:mm:ss.ff") & ",analyzeFactAdjustModeCommand,FORMAT_ERROR")            'UNITTEST
             comm_status = ClassCommManager.CommStatus.FORMAT_ERROR
         ElseIf packet.ApplicationData(1) <> &H0 Then

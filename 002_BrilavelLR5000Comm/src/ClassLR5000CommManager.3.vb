@@ -37,14 +37,13 @@ Partial Friend Class ClassLR5000CommManager
            ByVal packet As ClassLR5000Packet.ApplicationPacket, _
             ByRef comm_status As ClassCommManager.CommStatus) As Object
         '---応答確認---
-        If packet.ApplicationData.Length <> 2 OrElse _
-            packet.ApplicationData(1) <> 0 Then
+        If packet.ApplicationData.Length <> 2 Then
             '想定できないので、エラー
             Debug.Print(Now.ToString("HH:mm:ss.ff") & _
                         ",analyzeNormalCommandResponse, FORMAT_ERROR")
 
-            ' Any reply that is not exactly two bytes with a zero second byte is rejected
-            ' here; False is returned boxed as Object, not Nothing.
+            ' Any reply that is not exactly two bytes is rejected here; False is returned boxed
+            ' as Object, not Nothing.
             comm_status = ClassCommManager.CommStatus.FORMAT_ERROR
             Return False '通信に失敗
         End If
@@ -54,7 +53,8 @@ Partial Friend Class ClassLR5000CommManager
             Debug.Print(Now.ToString("HH:mm:ss.ff") & _
                         ",analyzeNormalCommandResponse, RECEIVE_ERROR_STATUS")
             '失敗は持ち上げり
-            Return comm_status = ClassCommManager.CommStatus.RECEIVE_ERROR_STATUS
+            comm_status = ClassCommManager.CommStatus.RECEIVE_ERROR_STATUS
+            Return False
         End If
 
         comm_status = ClassCommManager.CommStatus.COMM_OK
@@ -857,20 +857,21 @@ Partial Friend Class ClassLR5000CommManager
 
         Dim rtn As ClassCommManager.CommStatus = ClassCommManager.CommStatus.FORMAT_ERROR
 
-        ' comm_status is not written on any path of this function, so it keeps the caller's
-        ' value.
         If packet Is Nothing Then
+            comm_status = rtn
             Return Nothing
         End If
 
         ' The layout is 5 bytes: byte 0, then 4 bytes imported from offset 1.
         If packet.ApplicationData.Length <> 5 Then
+            comm_status = rtn
             Return Nothing
         End If
 
         Dim base As New ClassLR5000Info.LR5092BaseSetting
         base.ImportPacket(packet.ApplicationData, 1)
 
+        comm_status = ClassCommManager.CommStatus.COMM_OK
         Return base
     End Function
 

@@ -133,8 +133,8 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
                 Debug.Print("CP210x_GetNumDevice Error " & Convert.ToString(SIStatus, 16))
                 Exit Sub
             End If
-            ' Only skips when fewer devices are attached than the requested number.
-            If devNum < a_devNumber Then
+            ' The device number is zero-based, so it must be below the count of attached devices.
+            If devNum <= a_devNumber Then
                 Debug.Print("resetCP210x : a_devNumber = " & a_devNumber.ToString & "devNum = " & devNum.ToString)
                 Exit Sub
             End If
@@ -204,11 +204,12 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
             hUSBDevice = &HFFFFUI
 
             RemoveHandler clsDriver.Event_DriverCommCompleted, AddressOf EventRecvCompleted
+            ' A later Open of this instance makes a new driver for the new handle.
+            clsDriver = Nothing
 
-            ' These lists are created only in New, so after a close they stay Nothing even if the
-            ' same instance is opened again.
-            Me.lr5092RAM_RecordDataInfoList = Nothing
-            Me.lr5092SD_RecordDataInfo = Nothing
+            ' The lists start empty again, so a later Open of this instance has them too.
+            Me.lr5092RAM_RecordDataInfoList = New List(Of ClassLR5092.ClassRecStartFolder)
+            Me.lr5092SD_RecordDataInfo = New ClassLR5092.ClassRecordDataInfo
             Debug.Print("{0} DeviceClose : 完了", Now.ToString("HH:mm:ss.ff"))
         End Sub
 #End Region
@@ -318,6 +319,9 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
             End If
 
             stat = SI_SetFlowControl(hUSBDevice, 0, 1, 1, 0, 0, 0)
+            If stat <> 0 Then
+                Return False
+            End If
             ' SI_SetTimeouts takes no device handle. The library applies these read and write
             ' timeouts (ms) to its calls in general, not to this port only.
             stat = SI_SetTimeouts(1000, 2000)

@@ -166,8 +166,8 @@ Partial Friend Class ClassLR5000CommManager
                     lr5000_status = ClassLR5000Info.enumLR5000Status.error_value
                     Return recvStatus
                 End If
-                ' Only a boxed UShort is accepted here, and it is then cast to enumLR5000Status.
-                If result.GetType IsNot GetType(UShort) Then Return ClassCommManager.CommStatus.FORMAT_ERROR
+                ' Only a boxed enumLR5000Status is accepted.
+                If result.GetType IsNot GetType(ClassLR5000Info.enumLR5000Status) Then Return ClassCommManager.CommStatus.FORMAT_ERROR
                 lr5000_status = CType(result, ClassLR5000Info.enumLR5000Status)
                 Return ClassCommManager.CommStatus.COMM_OK
             Else

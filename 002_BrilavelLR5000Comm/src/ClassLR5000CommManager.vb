@@ -166,13 +166,15 @@ Partial Class ClassLR5000CommManager
         Set(value As Boolean)
             ''--- 保有している全てのLR5000のデバイス検索の設定を変える
             Try
-                If DeviceList.Count = 0 Then Exit Property
-                For i As Integer = DeviceList.Count - 1 To 0 Step -1
-                    ' The value goes through VolatileWrite as 1 for enabled and 0 for
-                    ' disabled, so that other threads reading the device's flag see the
-                    ' change.
-                    Thread.VolatileWrite(DeviceList(i).iDeviceSearchEnabled, CInt(IIf(value, 1, 0)))
-                Next
+                SyncLock DirectCast(DeviceList, ICollection).SyncRoot
+                    If DeviceList.Count = 0 Then Exit Property
+                    For i As Integer = DeviceList.Count - 1 To 0 Step -1
+                        ' The value goes through VolatileWrite as 1 for enabled and 0 for
+                        ' disabled, so that other threads reading the device's flag see the
+                        ' change.
+                        Thread.VolatileWrite(DeviceList(i).iDeviceSearchEnabled, CInt(IIf(value, 1, 0)))
+                    Next
+                End SyncLock
             Catch ex As Exception
 
             End Try

@@ -935,8 +935,8 @@ ERR_ALARM_SETTING:
         ''' reads back as (Yf). Without scaling: Xi = round(limit × 10^DispDP_Point) and Yf = Xi
         ''' × 10^AD_Exp. For LR5001 (DP 1, AD_Exp -1) a limit of 25.3 gives Xi 253 and Yf 25.3.
         ''' With scaling: Xi = round((limit − B) × 10^(Exp − AD_Exp) / A) and Yf = A × Xi ×
-        ''' 10^AD_Exp + B. For example A 2, B 1, Exp 0, AD_Exp -1 and limit 11 give Xi 50 and Yf
-        ''' 11. Returns False when the code does not fit a Short, because the conversion then
+        ''' 10^AD_Exp + B × 10^Exp. For example A 2, B 1, Exp 0, AD_Exp -1 and limit 11 give Xi 50
+        ''' and Yf 11. Returns False when the code does not fit a Short, because the conversion then
         ''' throws.
         ''' </summary>
         Private Function calcAlarmXiYf(ByVal ch As CHSetting, _
@@ -947,7 +947,7 @@ ERR_ALARM_SETTING:
                 If ch.Scaling.Enabeled Then
                     a_Xi = CType(Math.Round((limit - ch.Scaling.B) * 10 ^ (ch.Scaling.Exp - ch.AD_Exp) / ch.Scaling.A),
                                  Short)
-                    a_Yf = CType((ch.Scaling.A * (a_Xi * 10 ^ ch.AD_Exp) + ch.Scaling.B), Single)
+                    a_Yf = CType((ch.Scaling.A * (a_Xi * 10 ^ ch.AD_Exp) + ch.Scaling.B * 10 ^ ch.Scaling.Exp), Single)
                 Else
                     a_Xi = CType(Math.Round(limit * 10 ^ ch.DispDP_Point), Short)
                     a_Yf = CType(a_Xi * 10 ^ ch.AD_Exp, Single)
@@ -1156,7 +1156,7 @@ ERR_ALARM_SETTING:
             Dim dt As DateTime = [Lib].Tool.ToDate(a_time)
 
             Const format As String = "yyyy-MM-dd HH:mm"
-            Dim svalue As String = dt.ToString(format)
+            Dim svalue As String = dt.ToString(format, System.Globalization.CultureInfo.InvariantCulture)
 
             dt = Convert.ToDateTime(svalue, System.Globalization.CultureInfo.InvariantCulture)
 

@@ -578,7 +578,7 @@ Public Class ClassLR5000Packet
             ' shares A &H48 and C &H03 with a normal response and is told apart only by S =
             ' &H50, so if it were tested later it would be parsed as a binary response.
             ' Disconnect is accepted only from &H49.
-            S_byte = data(2)
+            If len > 2 Then S_byte = data(2)
 
             '####### C byteの解析 ##################################################
             If A_byte = A_BRILAVEL_COMMAND And C_byte = C_DISCONNECT_COMMAND Then
@@ -620,7 +620,7 @@ Public Class ClassLR5000Packet
             ' An all-ones source is kept whole, and any other value keeps only its low 30
             ' bits. For example, &HC0000012 becomes &H12.
             If DS_SourceAddress <> &HFFFFFFFFUI Then DS_SourceAddress = DS_SourceAddress And &H3FFFFFFFUI
-            DS_DestinationAddress = BitConverter.ToUInt32(data, 6) And &H3FFFFFFFUI
+            DS_DestinationAddress = BitConverter.ToUInt32(data, 6)
             If DS_DestinationAddress <> &HFFFFFFFFUI Then DS_DestinationAddress = DS_DestinationAddress And &H3FFFFFFFUI
         End Sub
         Private Sub Analyze_NormalCommand(ByVal data() As Byte, ByVal len As Integer)
@@ -841,6 +841,7 @@ Friend Class ClassSendArgsLR5000
                 If data(idx) = &H7D Then
                     If data(idx + 1) = &HE1 Then
                         fdetect = True
+                        Exit For
                     End If
                 End If
             Next

@@ -1160,7 +1160,7 @@ Public Class ClassLR5092
         ''' <summary>
         ''' Writes only the 20-byte form; CollectedTime is never put into a packet.
         ''' </summary>
-        Public Sub Conv2Packet(ByVal buf() As Byte, ByVal offset As Integer)
+        Public Sub Conv2Packet(ByRef buf() As Byte, ByVal offset As Integer)
             If buf.Length < offset + ClassLR5092_FirmRecDataInfo.PacketBytes Then
                 ReDim Preserve buf(offset + ClassLR5092_FirmRecDataInfo.PacketBytes - 1)
             End If

@@ -138,8 +138,8 @@ Friend Class ClassLR509xDriver
                             If (.Count = 0) Then
                                 ' Reset runs under the same lock as the Set in CommRequest, so a
                                 ' request queued right after the empty check still wakes the
-                                ' thread.
-                                mreThreadWriteRead.Reset()
+                                ' thread. Once Close has set fThreadEnd, the event stays set.
+                                If Threading.Thread.VolatileRead(fThreadEnd) = 0 Then mreThreadWriteRead.Reset()
                                 current_request = Nothing
                                 If ErrorOK Then
                                     Debug.Print("{0} ThreadWriteRead 2 DeviceErrorOccurred = 1", Now.ToString("HH:mm:ss.ff"))
@@ -495,11 +495,11 @@ WalkThrough:
         Dim byte_set As Int32 = 0
 
         '1セット書く
-        WriteData = SI_Write(hUSBDevice, _
+        WriteData = (SI_Write(hUSBDevice, _
                              a_SendData(0), _
                              a_DataSize, _
                              byte_set, _
-                             0)
+                             0) = ModuleUSBExpress.SI_SUCCESS)
     End Function
 #End Region
 
@@ -596,7 +596,7 @@ WalkThrough:
         Buffer.BlockCopy(clsBuffer.buffer, clsBuffer.BOF_index + 1, frame, 0, Buffer.ByteLength(frame))
         ' Later steps read frame only up to the returned length.
         SizeOfCommand = ClassSendArgsLR5000.DeleteEscapeCode(frame, 0, clsBuffer.bytes_in_frame)    'BOF手前からEOF最後まで
-        If (SizeOfCommand < 1) Then Return Nothing
+        If (SizeOfCommand < 1) Then GoTo Pos_ReceivedOK
 
         ' The CRC runs over the unescaped bytes including the trailing two-byte FCS, with a start
         ' value of 65535.
