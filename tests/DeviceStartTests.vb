@@ -83,9 +83,12 @@ Public Class DeviceStartTests
         File.WriteAllText(dev.DeviceFile, DeviceFixture.Devices.Replace(DeviceFixture.LR5091Lines, ""))
         Try
             Assert.True(DeviceFixture.WaitFor(Function() Not m.IsLR5000Exist(DeviceFixture.Logger5091), 15))
-            SyncLock dev.Removed
-                Assert.Contains(DeviceFixture.Logger5091, dev.Removed)
-            End SyncLock
+            ' The Remove event follows once the unit's device is closed, after the list has changed.
+            Assert.True(DeviceFixture.WaitFor(Function()
+                                                  SyncLock dev.Removed
+                                                      Return dev.Removed.Contains(DeviceFixture.Logger5091)
+                                                  End SyncLock
+                                              End Function, 15))
             Assert.True(m.IsLR5000Exist(DeviceFixture.Logger5092))
         Finally
             File.WriteAllText(dev.DeviceFile, DeviceFixture.Devices)
