@@ -96,4 +96,21 @@ Public Class DeviceStartTests
         Assert.True(DeviceFixture.WaitFor(Function() m.IsLR5000Exist(DeviceFixture.Logger5091), 30))
     End Sub
 
+    <Fact>
+    Public Sub ASecondLR5092UnitIsListedBesideTheFirst()
+        File.WriteAllText(dev.DeviceFile, DeviceFixture.Devices & "unit kind=5092 serial=200002 fw=103 sd=1" & vbLf & "logger kind=100 serial=500003 fw=100 battery=3" & vbLf)
+        Try
+            Assert.True(DeviceFixture.WaitFor(Function() m.IsLR5000Exist(500003), 30))
+            Dim list = m.DeviceList.ToList()
+            Assert.Equal(0, list.Single(Function(d) d.SerialNumber = DeviceFixture.Unit5092).Parent_SerialNumber)
+            Assert.Equal(0, list.Single(Function(d) d.SerialNumber = 200002).Parent_SerialNumber)
+            SyncLock dev.Removed
+                Assert.DoesNotContain(DeviceFixture.Unit5092, dev.Removed)
+            End SyncLock
+        Finally
+            File.WriteAllText(dev.DeviceFile, DeviceFixture.Devices)
+        End Try
+        Assert.True(DeviceFixture.WaitFor(Function() Not m.IsLR5000Exist(200002), 30))
+    End Sub
+
 End Class

@@ -715,9 +715,9 @@ Public Class ClassCommManager
         ' All access to _listLR5000 locks this same SyncRoot object.
         SyncLock CType(_listLR5000, ICollection).SyncRoot
             '"メインプロセスが保有しているものなら"
-            For Each info_LR5000_new In deviceInfo
+            For Each info_LR5000_main In _listLR5000
                 Dim add_new_info As Boolean = True
-                For Each info_LR5000_main In _listLR5000
+                For Each info_LR5000_new In deviceInfo
                     ' If several new entries share one parent serial, one clone is taken per match
                     ' and the fields of the last match remain.
                     If info_LR5000_main.Parent_SerialNumber = info_LR5000_new.Parent_SerialNumber Then
@@ -736,7 +736,7 @@ Public Class ClassCommManager
                     End If
                 Next
                 If add_new_info = True Then
-                    i_listLR5092.Add(info_LR5000_new)
+                    i_listLR5092.Add(info_LR5000_main)
                 End If
             Next        'Lr5092ForEach
         End SyncLock

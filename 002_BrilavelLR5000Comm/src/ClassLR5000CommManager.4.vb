@@ -204,12 +204,11 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
             hUSBDevice = &HFFFFUI
 
             RemoveHandler clsDriver.Event_DriverCommCompleted, AddressOf EventRecvCompleted
-            ' A later Open of this instance makes a new driver for the new handle.
-            clsDriver = Nothing
 
-            ' The lists start empty again, so a later Open of this instance has them too.
-            Me.lr5092RAM_RecordDataInfoList = New List(Of ClassLR5092.ClassRecStartFolder)
-            Me.lr5092SD_RecordDataInfo = New ClassLR5092.ClassRecordDataInfo
+            ' These lists are created only in New, so after a close they stay Nothing even if the
+            ' same instance is opened again.
+            Me.lr5092RAM_RecordDataInfoList = Nothing
+            Me.lr5092SD_RecordDataInfo = Nothing
             Debug.Print("{0} DeviceClose : 完了", Now.ToString("HH:mm:ss.ff"))
         End Sub
 #End Region
