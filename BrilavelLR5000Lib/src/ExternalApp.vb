@@ -53,7 +53,7 @@ Public Class ExternalApp
     Private Const SW_RESTORE = 9
     '
 
-#Region "Declear"
+#Region "Declare"
 
 #Region "API関数のstatic"
 
@@ -302,7 +302,7 @@ Public Class ExternalApp
 #Region "アプリケーション存否チェック"
     Public Function GetAppExist() As Boolean
         '
-        Return IIf(hProcess Is Nothing, False, True)
+        Return hProcess IsNot Nothing
 
     End Function
 
@@ -418,7 +418,7 @@ Public Class ExternalApp
         Dim errMessage As String = ""
 
         Select Case err_num
-            Case 0
+            Case ERROR_memory
                 errMessage = "メモリ不足です。"
 
             Case ERROR_FILE_NOT_FOUND

@@ -20,7 +20,7 @@ Public Class LR5000Help
 
     End Sub
 
-#Region "API Declear"
+#Region "API Declare"
     '
     '* LPCTStr Long 0L フラグ値 (uCommand によって異なる)
     Private Declare Function HTMLHelp_BaseCall Lib "hhctrl.ocx" _
@@ -175,10 +175,9 @@ Public Class LR5000Help
 #Region "ヘルプファイルに記述されたトピックID"
     'ヘルプファイルに記述されたトピックIDを設定する
     Private Sub initTopicIDTable()
-        ' HH_RESERVED3 is &HC = 12, so the array gets indices 0 to 11. Kinds 0 to 10 get
-        ' topics below, and index 11 (EndOfScreen) stays Nothing. The size does not follow the
-        ' enum, so a kind added after Viewer needs this line and both range checks changed.
-        ReDim TopicIDTable(HH_RESERVED3 - 1)
+        ' Indices 0 to EndOfScreen: kinds 0 to 10 get topics below, and index 11 (EndOfScreen)
+        ' stays Nothing.
+        ReDim TopicIDTable(UtilityScreenKind.EndOfScreen)
         '固定値
         TopicIDTable(LR5000Help.UtilityScreenKind.Startup) = "_RESOURCE/index.html"
 
@@ -229,15 +228,13 @@ Public Class LR5000Help
 
     Public Function HelpTopicID(ByVal a_ScreenKind As LR5000Help.UtilityScreenKind) As String
 
-        ' HH_RESERVED2 is &HB = 11, the same value as EndOfScreen, so kinds 0 to 10 are
-        ' accepted. Any other value returns an empty string and shows nothing.
+        ' Kinds 0 to 10 are accepted. Any other value returns an empty string and shows nothing.
         If (a_ScreenKind < 0 OrElse _
-            a_ScreenKind >= HH_RESERVED2) Then
+            a_ScreenKind >= UtilityScreenKind.EndOfScreen) Then
             Return ""
         End If
         '
         Dim strTopicID As String = TopicIDTable(a_ScreenKind)
-        Dim data As Integer = 0
         ' Owner window 0 leaves the help window unowned by the caller's windows. Unlike
         ' ShowHelp, this call has no Try, so a failure to load hhctrl.ocx reaches the caller.
         ' The returned window handle is ignored.
@@ -253,8 +250,8 @@ Public Class LR5000Help
 
         ' An out-of-range kind falls back to the Startup topic instead of showing nothing.
         If (a_ScreenKind < 0 OrElse _
-            a_ScreenKind >= HH_RESERVED2) Then
-            strTopicID = TopicIDTable(0)
+            a_ScreenKind >= UtilityScreenKind.EndOfScreen) Then
+            strTopicID = TopicIDTable(UtilityScreenKind.Startup)
         Else
             strTopicID = TopicIDTable(a_ScreenKind)
         End If

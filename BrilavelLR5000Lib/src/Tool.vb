@@ -77,7 +77,7 @@ Public Module Tool
     End Function
 
     Public Function Byte2SByte(ByVal b As Byte) As SByte
-        If CType(128, Byte) > b Then
+        If 128 > b Then
             Return CType(b, SByte)
         End If
         ' The subtraction is done in Integer, e.g. 200 - 256 = -56.
@@ -119,9 +119,7 @@ Public Module Tool
     Public Function ConvString2Bytes(ByVal comment As String) As Byte()
         ' Characters with no Shift_JIS form come out as "?", and no terminating zero byte is
         ' added.
-        Dim sjis As Byte() = SJIS_Encording.GetBytes(comment)
-
-        Return sjis
+        Return SJIS_Encording.GetBytes(comment)
     End Function
 
     'Microsoft.VisualBasic.Forms.Application.DoEvents();が完全解決できてないため
@@ -327,7 +325,7 @@ Public Module Tool
         Dim A As Decimal
 
         If y1 = y2 Then
-            A = CType(1, Decimal)
+            A = 1
         ElseIf x1 = x2 Then
             stringA = ""
             stringB = ""
@@ -429,7 +427,6 @@ Public Module Tool
                                                ByRef afterValue As Decimal) As String
 
         Dim strFormat As String
-        Dim canSet As Integer = 10
 
         If a_scaleValue = Single.NaN Then
             Return ""
@@ -438,14 +435,14 @@ Public Module Tool
         Dim bMinus As Boolean = False
         ' The value is formatted as a magnitude and the sign is put back at the end, so
         ' negative values use the same digit rules as positive ones.
-        If a_scaleValue < CType(0, Decimal) Then
+        If a_scaleValue < 0 Then
             bMinus = True
             a_scaleValue *= -1
         End If
 
         Dim strText As String
         If a_scaleValue = Decimal.Zero Then
-            strText = CType(0, String)
+            strText = "0"
             afterValue = a_scaleValue
         Else
             strText = eraseTailZero(a_scaleValue.ToString)
@@ -462,17 +459,17 @@ Public Module Tool
                     strFormat = "####E-00"
                 ElseIf 0.01 <= a_scaleValue And a_scaleValue < 0.1 Then
                     strFormat = "0.0####"
-                ElseIf 0.1 <= a_scaleValue And a_scaleValue < CType(1, Decimal) Then
+                ElseIf 0.1 <= a_scaleValue And a_scaleValue < 1 Then
                     strFormat = "0.####"
-                ElseIf CType(1, Decimal) <= a_scaleValue And a_scaleValue < CType(10, Decimal) Then
+                ElseIf 1 <= a_scaleValue And a_scaleValue < 10 Then
                     strFormat = "0.000"
-                ElseIf CType(10, Decimal) <= a_scaleValue And a_scaleValue < CType(100, Decimal) Then
+                ElseIf 10 <= a_scaleValue And a_scaleValue < 100 Then
                     strFormat = "00.00"
-                ElseIf CType(100, Decimal) <= a_scaleValue And a_scaleValue < CType(1000, Decimal) Then
+                ElseIf 100 <= a_scaleValue And a_scaleValue < 1000 Then
                     strFormat = "000.0"
-                ElseIf CType(1000, Decimal) <= a_scaleValue And a_scaleValue < CType(10000, Decimal) Then
+                ElseIf 1000 <= a_scaleValue And a_scaleValue < 10000 Then
                     strFormat = "0000"
-                ElseIf CType(10000, Decimal) <= a_scaleValue Then
+                ElseIf 10000 <= a_scaleValue Then
                     strFormat = "####E+00"
                 Else
                     strFormat = "###0"
@@ -536,7 +533,6 @@ Public Module Tool
     ''' <returns>uW3000設定用加工済み数字</returns>
     Public Function ConvDispString(ByVal y As Single, ByVal a_dp_point As Integer) As String
         Dim strFormat As String
-        Dim idx As Integer
         Dim lim As Single = Single.MaxValue
 
         If a_dp_point <> -1 Then
@@ -631,7 +627,6 @@ Public Module Tool
         ' the overload above, no rounding bias is added before formatting.
         Dim y As Single = x * a_scale_A + a_scale_B * (10 ^ a_scale_exp)
         y = y * 10 ^ (-1.0F * a_scale_exp)
-        Dim idx As Integer
         Dim lim As Single = Single.MaxValue
 
         If a_scale_dp_point <> -1 Then
