@@ -1,7 +1,6 @@
 Option Strict Off
 Option Explicit On
 
-Imports Brilavel.LR5000.Interface
 
 Partial Friend Class ClassLR5000CommManager
 
