@@ -379,7 +379,7 @@ Public Class ClassCU
 		End Function
 
 		Public Function CH_Exist(ch_number As Short) As Boolean
-			Return IIf(GetCH(ch_number) Is Nothing, False, True)
+			Return GetCH(ch_number) IsNot Nothing
 		End Function
 
 		Private Function GetCH(ch_number As Short) As ClassCH
@@ -465,7 +465,7 @@ Public Class ClassCU
 			Public ReadOnly Property IsLR5000Version As Boolean
 				Get
 					' Versions 300 and above use 32-bit counts in the channel headers.
-					Return IIf(version < 300, False, True)
+					Return version >= 300
 				End Get
 			End Property
 		End Class
@@ -608,7 +608,7 @@ Public Class ClassCU
 			''' Maps interval seconds to an index byte. Seconds not in the table get 14, the same as
 			''' -1 and 1.
 			''' </summary>
-			Private Shared tableIntarvalIndex(,) As Object = _
+			Private Shared tableIntervalIndex(,) As Object = _
 			{{-1, CType(14, Byte)},
 			{1, CType(14, Byte)},
 			{2, CType(0, Byte)},
@@ -771,9 +771,9 @@ Public Class ClassCU
 			End Function
 
 			Private Function convIntervalIndex(setting As ClassLR5000Info.LR5000Settings) As Byte
-				For i As Integer = 0 To UBound(tableIntarvalIndex, 1)
-					If CInt(tableIntarvalIndex(i, 0)) = setting.IntervalSec Then
-						Return tableIntarvalIndex(i, 1)
+				For i As Integer = 0 To UBound(tableIntervalIndex, 1)
+					If CInt(tableIntervalIndex(i, 0)) = setting.IntervalSec Then
+						Return tableIntervalIndex(i, 1)
 					End If
 				Next
 				Return 14

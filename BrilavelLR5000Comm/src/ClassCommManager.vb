@@ -425,9 +425,9 @@ Public Class ClassCommManager
 
         Dim drift As Boolean = False
         ' drift is True only for an LR5092 addressed by its own serial number. The operator is
-        ' And, not AndAlso, so CInt(strSerialNumver) runs for every device kind and throws
+        ' And, not AndAlso, so CInt(strSerialNumber) runs for every device kind and throws
         ' InvalidCastException if that string is not numeric.
-        If CInt(lr509x.LR509xKind) = CInt(Define.enumLR5000ModuleKind.LR5092) And CInt(lr509x.DeviceInfo.strSerialNumver) = a_iSerialNumber Then
+        If CInt(lr509x.LR509xKind) = CInt(Define.enumLR5000ModuleKind.LR5092) And CInt(lr509x.DeviceInfo.strSerialNumber) = a_iSerialNumber Then
             drift = True
         End If
         ' The last-but-one argument is True when the requested serial differs from

@@ -12,7 +12,7 @@ Friend Class ClassCommRequest
 	''' <summary>to PCからのリクエストに対しacknowledgeを返すことを要求する</summary>
 	Public fSendAcknowledge As Boolean
 	''' <summary>LR5092で相手からのシーケンスに対して応答acknowledgeを返すかの情報である。この情報は送受信用のリクエストに記録されLRからのacknowledgeに対しても引き継がれる</summary>
-	Public fSendAcknouledgeLR5092 As Boolean
+	Public fSendAcknowledgeLR5092 As Boolean
 
 	Private _fSendCompleted As Boolean = False
 	''' <summary>送信の完了状態</summary>

@@ -452,7 +452,7 @@ Public Class ClassHrp2
         Friend ReadOnly Property ScalingEnabled As Boolean
             Get
                 ' Any nonzero value counts as enabled, so -1 and 1 both give True.
-                Return IIf(iScalingEnabled = 0, False, True)
+                Return iScalingEnabled <> 0
             End Get
         End Property
 
@@ -678,14 +678,13 @@ Public Class ClassHrp2
     ''' <remarks></remarks>
     Private Function makeIniFileName(ByVal a_data_folder As String, ByVal serial As Integer, ByVal recid As Integer) As String
         ' The path is relative to the data folder: a_data_folder\SET\Module\<serial>_<recid>.ini.
-        Static tmepflie As String = "SET\Module\"
+        Static module_ini_folder As String = "SET\Module\"
         Dim sRet As String = ""
         Try
-            Dim file_name As String = IO.Path.Combine(a_data_folder, tmepflie)
             ' The serial is padded to nine digits and the record ID to three, e.g. serial 1234 and
             ' record 5 give 000001234_005.ini.
-            file_name = serial.ToString("#000000000") & "_" & recid.ToString("000") & ".ini"
-            sRet = IO.Path.Combine(IO.Path.Combine(a_data_folder, tmepflie), file_name)
+            Dim file_name As String = serial.ToString("#000000000") & "_" & recid.ToString("000") & ".ini"
+            sRet = IO.Path.Combine(IO.Path.Combine(a_data_folder, module_ini_folder), file_name)
         Catch ex As Exception
             sRet = ""
         End Try

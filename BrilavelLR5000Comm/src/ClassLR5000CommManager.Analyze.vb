@@ -477,7 +477,7 @@ Partial Friend Class ClassLR5000CommManager
                 ' A zero result byte means pass and is returned as True; any other value gives
                 ' False, and comm_status is still COMM_OK.
                 comm_status = ClassCommManager.CommStatus.COMM_OK
-                rBoolean = IIf(packet.ApplicationData(2) = 0, True, False)
+                rBoolean = (packet.ApplicationData(2) = 0)
                 Return rBoolean
             Case Else
                 ' Unknown sub-commands return Nothing with comm_status left at FORMAT_ERROR.

@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-
+Imports Brilavel.LR5000.Lib
 Partial Friend Class ClassLR5000CommManager
 
 #Region "イベント"
@@ -44,7 +44,7 @@ Partial Friend Class ClassLR5000CommManager
             _RET_COMM = 256
         End Try
         Select Case _RET_COMM
-            Case 255
+            Case ModuleUSBExpress.SI_DEVICE_NOT_FOUND
                 numDevices = 0
             Case -1
                 numDevices = -1
@@ -59,7 +59,7 @@ Partial Friend Class ClassLR5000CommManager
                     For i_dev As Integer = 0 To DeviceList.Count - 1
                         ' CInt needs the serial strings to be numeric; a non-numeric serial
                         ' throws here.
-                        disconnectdev.Add(CInt(DeviceList.Item(i_dev).DeviceInfo.strSerialNumver))
+                        disconnectdev.Add(CInt(DeviceList.Item(i_dev).DeviceInfo.strSerialNumber))
                     Next i_dev
                 End SyncLock
 
@@ -87,25 +87,25 @@ Partial Friend Class ClassLR5000CommManager
             For jk As Integer = 0 To numDevices - 1
                 Try
                     Dim devTemp As New ClassInfoCP210x
-                    devTemp.strVID = GetProductString(jk, 3)
+                    devTemp.strVID = GetProductString(jk, ModuleUSBExpress.SI_RETURN_VID)
                     ' A failed VID read returns Nothing, which also lands in the Else branch;
                     ' such devices are listed and tagged as 5091 without reading their PID.
-                    If String.Compare(devTemp.strVID, "108F", True) = 0 Then
-                        devTemp.strPID = GetProductString(jk, 4)
-                        Select Case String.Compare(devTemp.strPID, "5091", True) = 0 OrElse String.Compare(devTemp.strPID, "5092", True) = 0
+                    If String.Compare(devTemp.strVID, ClassInfoCP210x.STR_VID_BRILAVEL, True) = 0 Then
+                        devTemp.strPID = GetProductString(jk, ModuleUSBExpress.SI_RETURN_PID)
+                        Select Case String.Compare(devTemp.strPID, ClassInfoCP210x.STR_PID_LR5091, True) = 0 OrElse String.Compare(devTemp.strPID, ClassInfoCP210x.STR_PID_LR5092, True) = 0
                             Case True
                                 devTemp.iDeviceNumber = jk
-                                devTemp.strSerialNumver = GetProductString(jk, 0)
-                                devTemp.strDescription = GetProductString(jk, 1)
-                                devTemp.strLinkName = GetProductString(jk, 2)
+                                devTemp.strSerialNumber = GetProductString(jk, ModuleUSBExpress.SI_RETURN_SERIAL_NUMBER)
+                                devTemp.strDescription = GetProductString(jk, ModuleUSBExpress.SI_RETURN_DESCRIPTION)
+                                devTemp.strLinkName = GetProductString(jk, ModuleUSBExpress.SI_RETURN_LINK_NAME)
                                 DevList.Add(devTemp)
                         End Select
                     Else
-                        devTemp.strPID = "5091"
+                        devTemp.strPID = ClassInfoCP210x.STR_PID_LR5091
                         devTemp.iDeviceNumber = jk
-                        devTemp.strSerialNumver = GetProductString(jk, 0)
-                        devTemp.strDescription = GetProductString(jk, 1)
-                        devTemp.strLinkName = GetProductString(jk, 2)
+                        devTemp.strSerialNumber = GetProductString(jk, ModuleUSBExpress.SI_RETURN_SERIAL_NUMBER)
+                        devTemp.strDescription = GetProductString(jk, ModuleUSBExpress.SI_RETURN_DESCRIPTION)
+                        devTemp.strLinkName = GetProductString(jk, ModuleUSBExpress.SI_RETURN_LINK_NAME)
                         DevList.Add(devTemp)
                     End If
                 Catch ex As Exception
@@ -121,9 +121,9 @@ Partial Friend Class ClassLR5000CommManager
                 SyncLock CType(DeviceList, ICollection).SyncRoot
                     For count1 = DeviceList.Count - 1 To 0 Step -1
                         '既に認識してるデバイスをサーチ
-                        str_serialNumber = DeviceList.Item(count1).DeviceInfo.strSerialNumver
+                        str_serialNumber = DeviceList.Item(count1).DeviceInfo.strSerialNumber
                         For count2 = 0 To DevList.Count - 1
-                            Select Case str_serialNumber = DevList.Item(count2).strSerialNumver
+                            Select Case str_serialNumber = DevList.Item(count2).strSerialNumber
                                 Case True
                                     Exit For
                             End Select
@@ -172,7 +172,7 @@ Partial Friend Class ClassLR5000CommManager
                 Dim isExist As Boolean = True
                 SyncLock CType(DeviceList, ICollection).SyncRoot
                     For jg = 0 To DeviceList.Count - 1
-                        If DevList.Item(jk).strSerialNumver = DeviceList.Item(jg).DeviceInfo.strSerialNumver Then
+                        If DevList.Item(jk).strSerialNumber = DeviceList.Item(jg).DeviceInfo.strSerialNumber Then
                             isExist = False 'すでに　認識している　デバイス
                             Exit For
                         End If
@@ -183,9 +183,9 @@ Partial Friend Class ClassLR5000CommManager
                 If isExist = True Then
                     '他ソフトで接続済のデバイス
                     If OTHER_CONNECT = False Then
-                        ' OTHER_CONNECT limits the 1100 ms wait to the first kind-151 adapter
+                        ' OTHER_CONNECT limits the 1100 ms wait to the first LR5092 adapter
                         ' in one call, however many are found.
-                        If CInt(DevList.Item(jk).ConvCP210x2LR509xKind) = 151 Then
+                        If DevList.Item(jk).ConvCP210x2LR509xKind = Define.enumLR5000ModuleKind.LR5092 Then
                             'LR5092の場合スリープ
                             OTHER_CONNECT = True
                             Threading.Thread.Sleep(1100)
@@ -265,8 +265,8 @@ Partial Friend Class ClassLR5000CommManager
             ' Walking backwards lets RemoveAt run without skipping the next entry; every
             ' device with this serial is closed and unhooked.
             For i_inf As Integer = DeviceList.Count - 1 To 0 Step -1
-                If CInt(DeviceList.Item(i_inf).DeviceInfo.strSerialNumver) = remove_serial_number Then
-                    Debug.Print("{0} RemoveDevice : DeviceList削除 {1}", Now.ToString("HH:mm:ss.ff"), DeviceList.Item(i_inf).DeviceInfo.strSerialNumver)
+                If CInt(DeviceList.Item(i_inf).DeviceInfo.strSerialNumber) = remove_serial_number Then
+                    Debug.Print("{0} RemoveDevice : DeviceList削除 {1}", Now.ToString("HH:mm:ss.ff"), DeviceList.Item(i_inf).DeviceInfo.strSerialNumber)
                     DeviceList.Item(i_inf).Close()
                     RemoveHandler DeviceList.Item(i_inf).Event_CommCompleted, AddressOf EventDeviceCommCompleted
                     RemoveHandler DeviceList.Item(i_inf).Event_DriverConnectLR5000, AddressOf EventDeviceConnectLR5000
@@ -380,21 +380,20 @@ Partial Friend Class ClassLR5000CommManager
     ''' <remarks></remarks>
     Private Function GetProductString(ByVal devNum As Integer, ByVal flag As Integer) As String
         'CP210xUSBドライバ　を使う
-        Dim buf As Byte() = New Byte(256) {}
+        Dim buf As Byte() = New Byte(ModuleUSBExpress.SI_MAX_DEVICE_STRLEN) {}
         Dim _RET_COMM As Int32
 
         Try
-            ' As the caller uses it, flag selects the string: 0 serial number, 1 description,
-            ' 2 link name, 3 VID, 4 PID.
+            ' flag is one of the SI_RETURN_ constants and selects the string.
             _RET_COMM = ModuleUSBExpress.SI_GetProductString(devNum, buf(0), flag)
 
             Dim fg_err As Boolean
-            ' Only return codes 255 and 6 count as failure and give Nothing; any other code is
-            ' treated as success.
+            ' Only SI_DEVICE_NOT_FOUND and SI_INVALID_PARAMETER count as failure and give
+            ' Nothing; any other code is treated as success.
             Select Case _RET_COMM
-                Case 255
+                Case ModuleUSBExpress.SI_DEVICE_NOT_FOUND
                     fg_err = True
-                Case 6
+                Case ModuleUSBExpress.SI_INVALID_PARAMETER
                     fg_err = True
                 Case Else
                     fg_err = False

@@ -260,7 +260,7 @@ Partial Class ClassLR5000CommManager
                         If DeviceList(i).DeviceErrorOccurred Then
                             Debug.Print("{0} Thread_CheckDeviceExist : デバイスを削除するところ", Now.ToString("HH:mm:ss.ff"))
                             Dim categoryListTemp As List(Of ClassLR5000Info.InfoLR5000Base) = _
-                                RemoveDevice(CInt(DeviceList(i).DeviceInfo.strSerialNumver))
+                                RemoveDevice(CInt(DeviceList(i).DeviceInfo.strSerialNumber))
                             If Not categoryListTemp Is Nothing Then
                                 If categoryListTemp.Count > 0 Then
                                     categoryList.AddRange(categoryListTemp)
@@ -293,7 +293,7 @@ Partial Class ClassLR5000CommManager
                     infoLR5000Base = New ClassLR5000Info.InfoLR5000Base
                     With src_infoList(i)
                         infoLR5000Base.ModuleKind = CInt(src_infoList(i).ConvCP210x2LR509xKind)
-                        infoLR5000Base.SerialNumber = CInt(src_infoList(i).strSerialNumver)
+                        infoLR5000Base.SerialNumber = CInt(src_infoList(i).strSerialNumber)
                     End With
                     ' Only units of kind LR5092 are recorded and reported; any other kind
                     ' found here is dropped.

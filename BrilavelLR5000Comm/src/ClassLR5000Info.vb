@@ -442,7 +442,7 @@ Public Class ClassLR5000Info
             Me.IntervalSec = convIntervalFirm2PC(buf(offset + 2))
             ' The device stores this flag inverted: 0 means the display turns off
             ' automatically.
-            Me.AutoDispOff = CType(IIf(buf(offset + 3) = 0, True, False), Boolean)
+            Me.AutoDispOff = (buf(offset + 3) = 0)
             Me.SaveHour = CType(buf(offset + 4), Integer)
             ' Offset +5 of this group is not read.
             offset += 6
@@ -452,7 +452,7 @@ Public Class ClassLR5000Info
             ' value is set.
             Me.RecStartMethod = CType(IIf(buf(offset) = 0, 0, 2), Integer)  ' 0 -> 0  それ以外(1or2)->2
             ' Inverted like AutoDispOff: 0 means the data before the stop is saved.
-            Me.SaveLastData = CType(IIf(buf(offset + 1) = 0, True, False), Boolean)
+            Me.SaveLastData = (buf(offset + 1) = 0)
 
             ' Nonzero means a reserved stop time. Together with startmethod it selects one of
             ' the four enumStopMethod values, mirroring Firm_RecordMemory and
@@ -553,7 +553,7 @@ Public Class ClassLR5000Info
             With ch_setting
                 ' The device marks an enabled channel with 0, the reverse of the alarm and
                 ' scaling flags.
-                .Enabled = (CType(IIf(buf(offset) = 0, True, False), Boolean))
+                .Enabled = (buf(offset) = 0)
 
                 Select Case Me.ModuleKind
                     Case CType([Lib].Define.enumLR5000ModuleKind.LR5021, Integer)
@@ -585,7 +585,7 @@ Public Class ClassLR5000Info
                     Case CType([Lib].Define.enumLR5000ModuleKind.LR5051, Integer),
                          CType([Lib].Define.enumLR5000ModuleKind.LR5061, Integer)
 
-                        .Filter = CType(IIf(buf(offset + 2) = 0, False, True), Boolean)
+                        .Filter = (buf(offset + 2) <> 0)
                         .PreheatSec = 0
 
                     Case CType([Lib].Define.enumLR5000ModuleKind.LR5041, Integer),
@@ -619,10 +619,10 @@ Public Class ClassLR5000Info
                 End If
                 offset += 42
 
-                .Scaling.Enabeled = CType(IIf(buf(offset) = 0, False, True), Boolean)
+                .Scaling.Enabeled = (buf(offset) <> 0)
                 .Scaling.DpPoint = Tool.Byte2SByte(buf(offset + 1))
                 .Scaling.Exp = Tool.Byte2SByte(buf(offset + 2))
-                .Scaling.SettingMethod_Example = CType(IIf(buf(offset + 3) = 0, False, True), Boolean)
+                .Scaling.SettingMethod_Example = (buf(offset + 3) <> 0)
                 .Scaling.A = System.BitConverter.ToSingle(buf, offset + 4)
                 .Scaling.B = System.BitConverter.ToSingle(buf, offset + 8)
                 ' The packet holds B multiplied by 10^Exp, so it is divided back here. B_abs
@@ -646,7 +646,7 @@ Public Class ClassLR5000Info
                 End If
                 offset += 22
 
-                .Alarm.Enabled = CType(IIf(buf(offset) = 0, False, True), Boolean)
+                .Alarm.Enabled = (buf(offset) <> 0)
                 Dim enabled_hl As Byte = buf(offset + 1)
                 ' Bit 1 is the high limit and bit 2 is the low limit, as GetEnabledHiLo builds
                 ' them. Bytes +4 to +7 of the alarm group are not read.
@@ -666,7 +666,7 @@ Public Class ClassLR5000Info
                 End Select
 
                 .Alarm._AlarmPolar = buf(offset + 2)
-                .Alarm.Output = CType(IIf(buf(offset + 3) = 0, False, True), Boolean)
+                .Alarm.Output = (buf(offset + 3) <> 0)
                 .Alarm.LoLimit = System.BitConverter.ToSingle(buf, offset + 8)
                 .Alarm.HiLimt = System.BitConverter.ToSingle(buf, offset + 12)
 
@@ -1518,9 +1518,9 @@ ERR_ALARM_SETTING:
         Public ReadOnly Property Firm_AlarmLoLimit() As Single
             Get
                 If Me.Scaling.Enabeled Then
-                    Return CType(CType(Me.Alarm.LoLimit * 10 ^ (Me.Scaling.Exp), Single), Single)
+                    Return CType(Me.Alarm.LoLimit * 10 ^ (Me.Scaling.Exp), Single)
                 Else
-                    Return CType(CType(Me.Alarm.LoLimit * 10 ^ (Me.DispExp), Single), Single)
+                    Return CType(Me.Alarm.LoLimit * 10 ^ (Me.DispExp), Single)
                 End If
             End Get
         End Property
@@ -1528,9 +1528,9 @@ ERR_ALARM_SETTING:
         Public ReadOnly Property Firm_AlarmHiLimit() As Single
             Get
                 If Me.Scaling.Enabeled Then
-                    Return CType(CType(Me.Alarm.HiLimt * 10 ^ (Me.Scaling.Exp), Single), Single)
+                    Return CType(Me.Alarm.HiLimt * 10 ^ (Me.Scaling.Exp), Single)
                 Else
-                    Return CType(CType(Me.Alarm.HiLimt * 10 ^ (Me.DispExp), Single), Single)
+                    Return CType(Me.Alarm.HiLimt * 10 ^ (Me.DispExp), Single)
                 End If
             End Get
         End Property
@@ -1632,7 +1632,7 @@ ERR_ALARM_SETTING:
         ''' </summary>
         Public Property Firm_DispUnit() As Byte
             Get
-                Dim db As Byte = CType(0, Byte)
+                Dim db As Byte = 0
 
                 If Me.DispUnit_A Then db = CType(db Or _settingUnitBit.Disp_A, Byte)
                 If Me.DispUnit_V Then db = CType(db Or _settingUnitBit.Disp_V, Byte)
@@ -1685,8 +1685,8 @@ ERR_ALARM_SETTING:
         Public Sub Init()
 
             Me.Enabled = False
-            Me.HiLimt = CType(1.0F, Single)
-            Me.LoLimit = CType(0.0F, Single)
+            Me.HiLimt = 1.0F
+            Me.LoLimit = 0.0F
             Me.EnabledHiLimit = False
             Me.EnabledLoLimit = False
             Me.Output = False
@@ -1855,7 +1855,7 @@ ERR_ALARM_SETTING:
         End Enum
 
         Public Function ConvPacketParameter() As UInt32
-            Dim ret As UInt32 = CType(0, UInt32)
+            Dim ret As UInt32 = 0
 
             If Not Me.Japanese Then ret = CType(ret Or _settingBit.English, UInt32)
             If Not Me.BacklightON Then ret = CType(ret Or _settingBit.BacklightOFF, UInt32)

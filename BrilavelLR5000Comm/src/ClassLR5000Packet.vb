@@ -14,7 +14,7 @@ Public Class ClassLR5000Packet
     ''' &amp;HD4, &amp;HE8). A code alone therefore does not name one command, and ToString on
     ''' such a value may return any of the matching names.
     ''' </summary>
-    Public Enum LR5000Command As Byte       'Deviseに送る一般コマンド
+    Public Enum LR5000Command As Byte       'Deviceに送る一般コマンド
         IDNQuery = &H0
         StatusQuery = &H4
         BatteryQuery = &HC
@@ -487,7 +487,7 @@ Public Class ClassLR5000Packet
         Public A_byte As Byte
         Public C_byte As Byte
         Public S_byte As Byte
-        '#### DeviseSearch用 ###########################################
+        '#### DeviceSearch用 ###########################################
         Public DS_SourceAddress As UInt32
         Public DS_DestinationAddress As UInt32
 
@@ -515,8 +515,8 @@ Public Class ClassLR5000Packet
         Private Const A_BROADCAST_COMMAND As Byte = &HFF            'BROADCASTの場合のコマンド
         Private Const A_BROADCAST_RESPONSE As Byte = &HFE           'BROADCASTの場合のレスポンス
 
-        Private Const C_DEVICE_SEARCH_COMMAND As Byte = &H93        'DeviseSearchCommand
-        Private Const C_DEVICE_SEEARCH_RESPONSE As Byte = &H63      'DeviseSearchResponse
+        Private Const C_DEVICE_SEARCH_COMMAND As Byte = &H93        'DeviceSearchCommand
+        Private Const C_DEVICE_SEARCH_RESPONSE As Byte = &H63      'DeviceSearchResponse
         Private Const C_NORMAL_COMMAND As Byte = &H13               '一般コマンド (Group Aが0x48)
         Private Const C_NORMAL_RESPONSE As Byte = &H3               'レスポンスの場合のC Byte
         Private Const C_DISCONNECT_COMMAND As Byte = &H53           '切断要求
@@ -591,9 +591,9 @@ Public Class ClassLR5000Packet
                 Else         '
                     'コントロールアドレスとCで判定できない区分を判定する
                     If A_byte = A_BROADCAST_COMMAND And C_byte = C_DEVICE_SEARCH_COMMAND Then
-                        Analyze_DeviseSearch(data, len)
-                    ElseIf A_byte = A_BROADCAST_RESPONSE And C_byte = C_DEVICE_SEEARCH_RESPONSE Then
-                        Analyze_DeviseSearch(data, len)
+                        Analyze_DeviceSearch(data, len)
+                    ElseIf A_byte = A_BROADCAST_RESPONSE And C_byte = C_DEVICE_SEARCH_RESPONSE Then
+                        Analyze_DeviceSearch(data, len)
                     Else
                         ' Normal commands come from &H49 or &H51 and responses from &H48 or
                         ' &H50. A frame matching no branch keeps PacketKind InvalidValue.
@@ -606,7 +606,7 @@ Public Class ClassLR5000Packet
                 End If
             End If
         End Sub
-        Private Sub Analyze_DeviseSearch(ByVal data() As Byte, ByVal len As Integer)
+        Private Sub Analyze_DeviceSearch(ByVal data() As Byte, ByVal len As Integer)
 
             ' The packet must be exactly 10 bytes: A, C, then source and destination as 4-byte
             ' values read in BitConverter (machine) byte order.
@@ -688,7 +688,7 @@ Public Class ClassLR5000Packet
         Public ReadOnly Property isLR5092Response() As Boolean
             Get
                 ' Only an exact &H50 counts; &H51 gives False.
-                Return IIf(A_byte = &H50, True, False)
+                Return A_byte = &H50
             End Get
         End Property
     End Class
@@ -792,10 +792,10 @@ Friend Class ClassSendArgsLR5000
         Dim out_index As Integer = 0
 
         For in_index As Integer = 0 To len - 1
-            If (in_data(in_index) = &H7D) Then
-                If (in_data(in_index + 1) = &H5D) Then
+            If (in_data(in_index) = CE) Then
+                If (in_data(in_index + 1) = _CE) Then
                     in_index = in_index + 1
-                    in_data(in_index) = &H7D    '&H5D -> &H7D
+                    in_data(in_index) = CE    '&H5D -> &H7D
                 End If
             End If
             in_data(out_index) = in_data(in_index)
@@ -812,7 +812,7 @@ Friend Class ClassSendArgsLR5000
         Try
             ' Index errors are caught, so data shorter than two bytes gives False instead of
             ' throwing.
-            If data(0) = &H7D And data(1) = &HC0 Then ret = True
+            If data(0) = CE And data(1) = BOF Then ret = True
         Catch ex As Exception
 
         End Try
@@ -821,15 +821,15 @@ Friend Class ClassSendArgsLR5000
 
     'Original　Ver 1.1 15.07.01
     Friend Shared Function IsCE(ByVal data As Byte) As Boolean
-        Return IIf(data = &H7D, True, False)
+        Return data = CE
     End Function
     'Original　Ver 1.1 15.07.01
     Friend Shared Function IsBOF(ByVal data As Byte) As Boolean
-        Return IIf(data = &HE0, True, False)
+        Return data = _BOF
     End Function
     'Original　Ver 1.1 15.07.01
     Friend Shared Function IsEOF(ByVal data As Byte) As Boolean
-        Return IIf(data = &HE1, True, False)
+        Return data = _EOF
     End Function
 
     Friend Shared Function IsCEEOF(ByVal data() As Byte, ByVal start As Integer, ByVal len As Integer) As Integer
@@ -838,8 +838,8 @@ Friend Class ClassSendArgsLR5000
         Dim fdetect As Boolean = False
         Try
             For idx = start To len - 2
-                If data(idx) = &H7D Then
-                    If data(idx + 1) = &HE1 Then
+                If data(idx) = CE Then
+                    If data(idx + 1) = _EOF Then
                         fdetect = True
                         Exit For
                     End If
@@ -852,8 +852,8 @@ Friend Class ClassSendArgsLR5000
     End Function
 
     Private Sub SetBOF()
-        SendData(0) = &H7D
-        SendData(1) = &HE0
+        SendData(0) = CE
+        SendData(1) = _BOF
         SendBytes = 2
     End Sub
     ''' <summary>
@@ -865,8 +865,8 @@ Friend Class ClassSendArgsLR5000
         SendBytes = AddEscapeCode((fcs \ &H100) And &HFF, SendData, SendBytes)
     End Sub
     Private Sub SetEOF()
-        SendData(SendBytes) = &H7D
-        SendData(SendBytes + 1) = &HE1
+        SendData(SendBytes) = CE
+        SendData(SendBytes + 1) = _EOF
         SendBytes += 2
     End Sub
     'データをエスケープする
@@ -881,12 +881,12 @@ Friend Class ClassSendArgsLR5000
     Private Function AddEscapeCode(ByVal in_data As Byte, ByVal out_data() As Byte,
                               ByVal out_index As Integer) As UShort
 
-        If (in_data = &H7D) Then
+        If (in_data = CE) Then
             ' &H7D takes two slots in out_data, so the buffer needs room for two bytes per
             ' input byte in the worst case.
-            out_data(out_index) = &H7D
+            out_data(out_index) = CE
             out_index = out_index + 1
-            out_data(out_index) = &H5D
+            out_data(out_index) = _CE
         Else
             out_data(out_index) = in_data
         End If

@@ -31,7 +31,7 @@ Public Class ClassLR5092
 
         ' A zero at byte 17 means the comment is sent; ConvLR5000Settings2Bytes writes the
         ' inverse.
-        setting.LR5092_SendComment = CType(IIf(buf(ClassLR5092.SET_HEADER_SEND_COMMENT) = 0, True, False), Boolean)
+        setting.LR5092_SendComment = (buf(ClassLR5092.SET_HEADER_SEND_COMMENT) = 0)
         Return ClassCommManager.CommStatus.COMM_OK
     End Function
 
@@ -605,7 +605,7 @@ Public Class ClassLR5092
     ''' Versions from 103 up return True.
     ''' </summary>
     Public Shared Function isLR5092SupportCollectedTime(ByVal a_version As Integer) As Boolean
-        Return CType(IIf(a_version >= LR5092_EX_VERSION, True, False), Boolean)
+        Return a_version >= LR5092_EX_VERSION
     End Function
 
     Public Const LR5092_EX_VERSION As Integer = 103
@@ -912,7 +912,7 @@ Public Class ClassLR5092
         Public LastDataTime As UInt32           '記録終了時間
         Public CollectedTime As UInt32
 
-        Private LR5092FirmewareVersion As Integer
+        Private LR5092FirmwareVersion As Integer
 
         ''' <summary>
         ''' Packet layout: 0 Command, 1 FileKind, 2 ModuleKind, 3 RecID, 4 SerialNumber, 8
@@ -953,7 +953,7 @@ Public Class ClassLR5092
 
         Public Sub New()
             SerialNumber = 0
-            LR5092FirmewareVersion = -1
+            LR5092FirmwareVersion = -1
         End Sub
 
         ''' <summary>

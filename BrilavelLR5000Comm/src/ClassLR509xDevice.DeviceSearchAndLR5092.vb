@@ -70,7 +70,7 @@ Partial Friend Class ClassLR5000CommManager
                         Exit While
                 End Select
                 If status <> ClassCommManager.CommStatus.COMM_OK Then
-                    Me.deviceSaerch_LR5000DisconnectJob(status)
+                    Me.deviceSearch_LR5000DisconnectJob(status)
                 Else
                     _timeoutOccurredTime_ticks = 0                                                  '#3420
                     If isLR5092 = False Then
@@ -87,7 +87,7 @@ Partial Friend Class ClassLR5000CommManager
                         If status = ClassCommManager.CommStatus.COMM_OK Then
                             clone_info.Parent_ModuleKind = CInt(_LR509xKind)
                             ' CInt throws if the station's serial string is not numeric.
-                            clone_info.Parent_SerialNumber = CInt(clsDeviceInfo.strSerialNumver)
+                            clone_info.Parent_SerialNumber = CInt(clsDeviceInfo.strSerialNumber)
                             LR5000Setting = New ClassLR5000Info.LR5000Settings()
                             status = Me.Recv_LR5000AllSettingForDeviceSearch(LR5000Setting, True, Nothing)             '#3310
                             If status <> ClassCommManager.CommStatus.COMM_OK Then
@@ -119,24 +119,24 @@ Thread_DeviceSearch_Continue:
             ' 送信処理
             ' DeviceSearchコマンド送信
             If isLR5092 = False Then
-                packet = moduleMakePacket.MakeDeviceSearchComand(Me._sourceAddress)
+                packet = moduleMakePacket.MakeDeviceSearchCommand(Me._sourceAddress)
                 ' The receive object and flag are reset before the request is sent, so a reply
                 ' left over from an earlier request cannot be taken for this one.
-                RecvObjForDeviceSaerch = Nothing
-                System.Threading.Thread.VolatileWrite(iRecvCompletedForDeviceSaerch, 0)
+                RecvObjForDeviceSearch = Nothing
+                System.Threading.Thread.VolatileWrite(iRecvCompletedForDeviceSearch, 0)
                 Diagnostics.Debug.Print(Now.ToString("HH:mm:ss.ff") & " DeviceSearch送信")   '#3281
                 status = Me.CommRequestJob(packet, True, AddressOf CallBackFunctionForDeviceSearch, Nothing, _DeviceSearchTimeout_ms)
                 ' This wait ends only when the callback writes 1, so the callback must fire for
                 ' every request, failed ones included.
-                While (System.Threading.Thread.VolatileRead(iRecvCompletedForDeviceSaerch) = 0)
+                While (System.Threading.Thread.VolatileRead(iRecvCompletedForDeviceSearch) = 0)
                     MyDoEvents()
                 End While
                 If (status <> ClassCommManager.CommStatus.COMM_OK) Then Exit Sub
                 ' A failed callback leaves the object Nothing; status becomes TIMEOUT, so the
                 ' caller goes to the disconnect judgement and does not read the Nothing
                 ' app_packet.
-                If RecvObjForDeviceSaerch Is Nothing Then status = ClassCommManager.CommStatus.TIMEOUT
-                app_packet = CType(RecvObjForDeviceSaerch, ClassLR5000Packet.ApplicationPacket)
+                If RecvObjForDeviceSearch Is Nothing Then status = ClassCommManager.CommStatus.TIMEOUT
+                app_packet = CType(RecvObjForDeviceSearch, ClassLR5000Packet.ApplicationPacket)
             Else
                 status = Me.Recv_LR5092_LR5000Status(LR5000_Status, serialNumber)
                 If status <> ClassCommManager.CommStatus.COMM_OK Then
@@ -171,7 +171,7 @@ Thread_DeviceSearch_Continue:
         ''' silently, without raising Event_CommCompleted, so the next good reply re-reads the
         ''' identity.
         ''' </summary>
-        Private Sub deviceSaerch_LR5000DisconnectJob(ByRef status As ClassCommManager.CommStatus)       '#3420
+        Private Sub deviceSearch_LR5000DisconnectJob(ByRef status As ClassCommManager.CommStatus)       '#3420
             Dim bDisconnect As Boolean
             If status = ClassCommManager.CommStatus.TIMEOUT Then
                 bDisconnect = False
@@ -226,10 +226,10 @@ Thread_DeviceSearch_Continue:
                 If Now.Ticks > _connectTime_ticks + _keepAliveTime_ticks Then
                     If _keepAlive = False Then
                         packet = moduleMakePacket.MakeDisconnectCommand(Me._sourceAddress, Me.isLR5092)
-                        RecvObjForDeviceSaerch = Nothing
-                        System.Threading.Thread.VolatileWrite(iRecvCompletedForDeviceSaerch, 0)
+                        RecvObjForDeviceSearch = Nothing
+                        System.Threading.Thread.VolatileWrite(iRecvCompletedForDeviceSearch, 0)
                         status = Me.CommRequestJob(packet, True, AddressOf CallBackFunctionForDeviceSearch, Nothing, _DeviceSearchTimeout_ms)
-                        While (System.Threading.Thread.VolatileRead(iRecvCompletedForDeviceSaerch) = 0)
+                        While (System.Threading.Thread.VolatileRead(iRecvCompletedForDeviceSearch) = 0)
                             MyDoEvents()
                         End While
                         If (status <> ClassCommManager.CommStatus.COMM_OK) Then
@@ -257,11 +257,11 @@ Thread_DeviceSearch_Continue:
         Private Sub CallBackFunctionForDeviceSearch(ByVal status As ClassCommManager.CommStatus, _
                                           ByVal obj As Object)
             If status <> ClassCommManager.CommStatus.COMM_OK Then
-                RecvObjForDeviceSaerch = Nothing
+                RecvObjForDeviceSearch = Nothing
             Else
-                RecvObjForDeviceSaerch = obj
+                RecvObjForDeviceSearch = obj
             End If
-            System.Threading.Thread.VolatileWrite(iRecvCompletedForDeviceSaerch, 1)
+            System.Threading.Thread.VolatileWrite(iRecvCompletedForDeviceSearch, 1)
 
         End Sub
 #End Region
@@ -457,7 +457,7 @@ Thread_DeviceSearch_Continue:
         Public Function Send_LR5092_DeleteAllLR5000Setting(ByVal a_fSync As Boolean, _
                                                            ByVal a_CallBackFunction As ClassCommManager.Delegate_CommCompleted) As ClassCommManager.CommStatus
             Dim wait_ms As Integer = 2000
-            Dim packet As ClassSendArgsLR5000 = moduleMakePacket.MakeLR5092_DeleteLR50000SettingCommand(255)
+            Dim packet As ClassSendArgsLR5000 = moduleMakePacket.MakeLR5092_DeleteLR5000SettingCommand(255)
             Return send_LR5092NormalCommand(packet, wait_ms, a_fSync, a_CallBackFunction)
         End Function
 

@@ -326,7 +326,7 @@ NEXT_FOR_FOLDER_INDEX:
             ' スレッド終了要求フラグをクリア
             System.Threading.Thread.VolatileWrite(fThreadEnd_RecvLR5092Info, 0)
             ' スレッド生成・開始
-            threadObj_RecvLR5092Info = New Threading.Thread(AddressOf Me.thread_RecvLR5092_RAM_RecordIndo)
+            threadObj_RecvLR5092Info = New Threading.Thread(AddressOf Me.thread_RecvLR5092_RAM_RecordInfo)
 
             With threadObj_RecvLR5092Info
                 .Name = "Thread_RecvLR5092RecordInfo"
@@ -363,7 +363,7 @@ NEXT_FOR_FOLDER_INDEX:
         ''' ロガー(LR5092)本体内の記録データフォルダ一覧を取得するスレッドのメソッド
         ''' </summary>
         ''' <remarks></remarks>
-        Private Sub thread_RecvLR5092_RAM_RecordIndo()
+        Private Sub thread_RecvLR5092_RAM_RecordInfo()
 
             Dim cmd_Info As New ClassLR5092.ClassLR5092_FirmRecDataInfo
             Dim res_Info As New List(Of ClassLR5092.ClassLR5092_FirmRecDataInfo)
@@ -663,7 +663,7 @@ NEXT_FOR_FOLDER_INDEX:
             Dim timeOut As Integer
             ' コマンドを作成
             timeOut = 1000
-            sendCommand = moduleMakePacket.MakeLR5092_ModuleCommentComand(a_ModuleComment)
+            sendCommand = moduleMakePacket.MakeLR5092_ModuleCommentCommand(a_ModuleComment)
             ' Sent as a normal command with a 1000 ms timeout.
             Return send_LR5092NormalCommand(sendCommand, timeOut, True, Nothing)
 

@@ -86,7 +86,7 @@ Partial Friend Class ClassLR5000CommManager
             wait_ms = 1000
             ' The flag passed to setLR5092Timeout is True only when fLR5092 is False and isLR5092
             ' is True.
-            Dim status As ClassCommManager.CommStatus = setLR5092Timeout(wait_ms, CBool(IIf(Not fLR5092 And isLR5092, True, False)))
+            Dim status As ClassCommManager.CommStatus = setLR5092Timeout(wait_ms, Not fLR5092 And isLR5092)
             Dim result As Object
             Dim recvStatus As ClassCommManager.CommStatus
             If status <> ClassCommManager.CommStatus.COMM_OK Then
@@ -152,7 +152,7 @@ Partial Friend Class ClassLR5000CommManager
             Dim wait_ms As Integer
             Dim packet As ClassSendArgsLR5000 = moduleMakePacket.MakeLR5000StatusQuery(a_fLR5092)
             wait_ms = 1000
-            Dim status As ClassCommManager.CommStatus = setLR5092Timeout(wait_ms, CBool(IIf(Not a_fLR5092 And isLR5092, True, False)))
+            Dim status As ClassCommManager.CommStatus = setLR5092Timeout(wait_ms, Not a_fLR5092 And isLR5092)
             Dim result As Object
             Dim recvStatus As ClassCommManager.CommStatus
             If status <> ClassCommManager.CommStatus.COMM_OK Then Return status
@@ -290,7 +290,7 @@ Partial Friend Class ClassLR5000CommManager
             ' Clear and reset use the 5000 ms default rather than the 1000 ms used by the other
             ' commands.
             wait_ms = DEFAULT_TIMEOUT_MS
-            Dim status As ClassCommManager.CommStatus = setLR5092Timeout(wait_ms, CBool(IIf(Not a_fLR5092 And isLR5092, True, False)))
+            Dim status As ClassCommManager.CommStatus = setLR5092Timeout(wait_ms, Not a_fLR5092 And isLR5092)
             If status <> ClassCommManager.CommStatus.COMM_OK Then Return status
             Return send_NormalCommand(packet, wait_ms, a_fSync, a_CallBackFunction)
         End Function
@@ -299,7 +299,7 @@ Partial Friend Class ClassLR5000CommManager
             Dim wait_ms As Integer
             Dim packet As ClassSendArgsLR5000 = moduleMakePacket.MakeLR5000ResetCommand(a_fLR5092)
             wait_ms = DEFAULT_TIMEOUT_MS
-            Dim status As ClassCommManager.CommStatus = setLR5092Timeout(wait_ms, CBool(IIf(Not a_fLR5092 And isLR5092, True, False)))
+            Dim status As ClassCommManager.CommStatus = setLR5092Timeout(wait_ms, Not a_fLR5092 And isLR5092)
             If status <> ClassCommManager.CommStatus.COMM_OK Then Return status
             Return send_NormalCommand(packet, wait_ms, a_fSync, a_CallBackFunction)
         End Function

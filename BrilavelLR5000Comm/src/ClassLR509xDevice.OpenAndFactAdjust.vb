@@ -217,9 +217,9 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
         Friend Function IsSerialExist(ByVal a_iSerialNumber As Integer) As Boolean
             ' CInt throws if the stored serial text is not numeric. The logger's own serial is
             ' checked as a second match.
-            If a_iSerialNumber = CInt(clsDeviceInfo.strSerialNumver) Then Return True
+            If a_iSerialNumber = CInt(clsDeviceInfo.strSerialNumber) Then Return True
             If Me.LoggerSerialNumber = a_iSerialNumber Then Return True
-            Debug.Print(Now.ToString("HH:mm:ss.ff") & ",IsSerialExist,製造番号が一致しない," & clsDeviceInfo.strSerialNumver)
+            Debug.Print(Now.ToString("HH:mm:ss.ff") & ",IsSerialExist,製造番号が一致しない," & clsDeviceInfo.strSerialNumber)
             Return False
         End Function
 #End Region

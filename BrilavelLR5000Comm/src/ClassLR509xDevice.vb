@@ -11,7 +11,7 @@ Partial Friend Class ClassLR5000CommManager
         Implements ICloneable
 
         Public iDeviceNumber As Integer
-        Public strSerialNumver As String
+        Public strSerialNumber As String
         Public strDescription As String
         Public strLinkName As String
         Public strVID As String
@@ -21,7 +21,7 @@ Partial Friend Class ClassLR5000CommManager
             ' -1 marks that no device number has been assigned yet; the strings start empty
             ' rather than Nothing.
             iDeviceNumber = -1
-            strSerialNumver = ""
+            strSerialNumber = ""
             strDescription = ""
             strLinkName = ""
             strVID = ""
@@ -58,9 +58,9 @@ Partial Friend Class ClassLR5000CommManager
             ' CInt throws on an empty or non-numeric serial number. For example, "012345"
             ' gives 12345, which is LR5091; "001234" gives 1234, which is LR5092; exactly
             ' 10000 falls to LR5092.
-            If CInt(strSerialNumver) > 10000 Then
+            If CInt(strSerialNumber) > 10000 Then
                 Return Define.enumLR5000ModuleKind.LR5091
-            ElseIf CInt(strSerialNumver) > 100 Then
+            ElseIf CInt(strSerialNumber) > 100 Then
                 '00から始まる場合100以降と解釈する、5記録データを取り込める前提
                 Return Define.enumLR5000ModuleKind.LR5092
             Else
@@ -97,8 +97,8 @@ Partial Friend Class ClassLR5000CommManager
         '-------------------デバイスサーチ------------------
         Private commRequest_CommStatus As Byte
 
-        Private RecvObjForDeviceSaerch As Object                 '非同期受信完了時のObject
-        Private iRecvCompletedForDeviceSaerch As Integer         '受信完了フラグ
+        Private RecvObjForDeviceSearch As Object                 '非同期受信完了時のObject
+        Private iRecvCompletedForDeviceSearch As Integer         '受信完了フラグ
 
         ''' <summary>
         ''' One tick is 100 ns, so 1 ms = 10,000 ticks; for example, 5000 ms = 50,000,000 ticks.
@@ -164,7 +164,7 @@ Partial Friend Class ClassLR5000CommManager
         Friend ReadOnly Property DeviceErrorOccurred As Boolean
             Get
                 ' Any non-zero driver flag counts as an error.
-                Return IIf(clsDriver.iDeviceErrorOccurred = 0, False, True)
+                Return clsDriver.iDeviceErrorOccurred <> 0
             End Get
         End Property
         Private ReadOnly Property isLR5092 As Boolean
@@ -174,7 +174,7 @@ Partial Friend Class ClassLR5000CommManager
             End Get
         End Property
 
-        Friend ReadOnly Property LR5092_FrimwareVersion() As Integer
+        Friend ReadOnly Property LR5092_FirmwareVersion() As Integer
             Get
                 Return _LR5092_FirmwareVersion
             End Get

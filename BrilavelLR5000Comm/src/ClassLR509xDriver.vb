@@ -305,7 +305,7 @@ Friend Class ClassLR509xDriver
                                         Status = ClassCommManager.CommStatus.RECEIVED_PART 'データ中間受信
                                         current_request.fSendCompleted = False      '書き込み未完了
                                         current_request.fSendAcknowledge = True     '次はAck送信
-                                        current_request.fSendAcknouledgeLR5092 = packetReceive.isLR5092Response
+                                        current_request.fSendAcknowledgeLR5092 = packetReceive.isLR5092Response
                                         If current_request.fSendAcknowledge Then    'LR5000デバイスの仕様か 送ったらとりあえず一秒待たないとRXキュー上昇しない
                                             Threading.Thread.Sleep(1000)            'よくわかんないけど50msじゃ無理だから1s待ち
                                         End If
@@ -415,7 +415,7 @@ WalkThrough:
         Try
             ' A failure to build the Ack returns FORMAT_ERROR, which the worker reports as
             ' API_ERROR.
-            data = moduleMakePacket.MakeAcknowledgePacket(IIf(request.fSendAcknouledgeLR5092, True, False))
+            data = moduleMakePacket.MakeAcknowledgePacket(request.fSendAcknowledgeLR5092)
         Catch ex As Exception
             Return ClassCommManager.CommStatus.FORMAT_ERROR
         End Try

@@ -1,4 +1,5 @@
 Imports Brilavel.LR5000.Lib
+Imports Brilavel.LR5000.Comm.ClassLR5000Packet
 
 Module moduleMakePacket
 
@@ -15,7 +16,7 @@ Module moduleMakePacket
     ''' </summary>
     ''' <param name="source_address">DevicerSearchは, ""の時に返信され, また同時にターゲットの設定を行う. エラーなどユーザーのミスの時は1を渡すべし. (適当なマジックナンバーを入れてます)</param>
     ''' <returns></returns>
-    Public Function MakeDeviceSearchComand(ByVal source_address As UInt32) As Comm.ClassSendArgsLR5000
+    Public Function MakeDeviceSearchCommand(ByVal source_address As UInt32) As Comm.ClassSendArgsLR5000
         Dim send_packet As New ClassSendArgsLR5000(20)
         send_packet.CommandType = ClassLR5000Packet.enumCommandType.DeviceSearch_Command
 
@@ -137,7 +138,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeFactAdjustModeCommand(ByVal mode As Byte, Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 2 - 1) As Byte
-        tmp_packet(0) = &HF0
+        tmp_packet(0) = LR5000Command.FactAdjustModeCommand
         tmp_packet(1) = mode
 
         Dim send_packet As Comm.ClassSendArgsLR5000 = makeNormalCommand(tmp_packet, fLR5092)
@@ -156,7 +157,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeFactAdjustCommand(ByVal AdjustNumber As Byte, ByVal AdjustData As Object, Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 6 - 1) As Byte
-        tmp_packet(0) = &HF8
+        tmp_packet(0) = LR5000Command.FactAdjustCommand
         tmp_packet(1) = AdjustNumber
 
         Dim data(0 To 4 - 1) As Byte
@@ -187,7 +188,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeFactAdjustQuery(Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &HFC
+        tmp_packet(0) = LR5000Command.FactAdjustQuery
 
         Dim send_packet As Comm.ClassSendArgsLR5000 = makeNormalCommand(tmp_packet, fLR5092)
         send_packet.SendOnly = False
@@ -202,7 +203,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeFactVersionupModeCommand(ByVal mode As Byte, Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 2 - 1) As Byte
-        tmp_packet(0) = &HE0
+        tmp_packet(0) = LR5000Command.FactVersionupModeCommand
         tmp_packet(1) = mode
 
         Dim send_packet As Comm.ClassSendArgsLR5000 = makeNormalCommand(tmp_packet, fLR5092)
@@ -223,9 +224,9 @@ Module moduleMakePacket
         ' block yields a one-byte command.
         Dim send_data(0 To data.Length + 1 - 1) As Byte
         If fSendBaseFirm Then
-            send_data(0) = &HE8
+            send_data(0) = LR5000Command.FactFirmwareTransCommand2
         Else
-            send_data(0) = &HE4
+            send_data(0) = LR5000Command.FactFirmwareTransCommand
         End If
 
         Buffer.BlockCopy(data, 0, send_data, 1, data.Length)
@@ -236,7 +237,7 @@ Module moduleMakePacket
     '''<summary> ダミーデータ作成コマンド </summary>
     Public Function MakeFactMakeDummyData(Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim command(0 To 1 - 1) As Byte
-        command(0) = &HCC
+        command(0) = LR5000Command.FactMakeDummyData
         Dim packet As Comm.ClassSendArgsLR5000 = makeNormalCommand(command, fLR5092)
         Return packet
     End Function
@@ -259,7 +260,7 @@ Module moduleMakePacket
         If (data.Length <> 128) Then Return Nothing
 
         Dim tmp_packet(0 To 18 - 1) As Byte
-        tmp_packet(0) = &HF4
+        tmp_packet(0) = LR5000Command.FactAdjustWriteDataCommand
         tmp_packet(1) = id
 
         ' Each call sends one 16-byte slice; for example, id 3 sends bytes 48 to 63. Calls for ids
@@ -276,9 +277,9 @@ Module moduleMakePacket
     Public Function MakeFactInspectionCommand(ByVal a_ID As Byte, Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 2 - 1) As Byte
         If fLR5092 Then
-            tmp_packet(0) = &HC0
+            tmp_packet(0) = LR5000Command.Fact_LR5092InspectionCommand
         Else
-            tmp_packet(0) = &HC0
+            tmp_packet(0) = LR5000Command.FactInspectionCommand
         End If
         tmp_packet(1) = a_ID
 
@@ -300,7 +301,7 @@ Module moduleMakePacket
     ''' </summary>
     Public Function MakeFactInspectionCommand(ByVal a_ID As Byte, ByVal a_SegmentNumber As Byte, ByVal a_ONOFF As Byte, Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 4 - 1) As Byte
-        tmp_packet(0) = &HC0
+        tmp_packet(0) = LR5000Command.FactInspectionCommand
         tmp_packet(1) = a_ID
         tmp_packet(2) = a_SegmentNumber
         tmp_packet(3) = a_ONOFF
@@ -314,7 +315,7 @@ Module moduleMakePacket
         ' Layout: &HC4, then the start address in bytes 1 to 4, then the byte count in bytes 5 to
         ' 8.
         Dim tmp_packet(0 To 9 - 1) As Byte
-        tmp_packet(0) = &HC4
+        tmp_packet(0) = LR5000Command.FactReadMemory
 
         Dim address_byte() As Byte = BitConverter.GetBytes(a_startAddress)
         Buffer.BlockCopy(address_byte, 0, tmp_packet, 1, address_byte.Length)
@@ -338,7 +339,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5000SetAllQuery(Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H24
+        tmp_packet(0) = LR5000Command.SettingAllQuery
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
@@ -347,15 +348,15 @@ Module moduleMakePacket
     ''' <param name="setting"></param>
     ''' <returns></returns>
     Public Function makeLR5000SetAll_ModuleComment1(ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
-        Return makeLR5000SetAllCommand_SubMouleComment(0, setting, fLR5092)
+        Return makeLR5000SetAllCommand_SubModuleComment(0, setting, fLR5092)
     End Function
 
     Public Function makeLR5000SetAll_ModuleComment2(ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
-        Return makeLR5000SetAllCommand_SubMouleComment(1, setting, fLR5092)
+        Return makeLR5000SetAllCommand_SubModuleComment(1, setting, fLR5092)
     End Function
 
     Public Function makeLR5000SetAll_ModuleComment3(ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
-        Return makeLR5000SetAllCommand_SubMouleComment(2, setting, fLR5092)
+        Return makeLR5000SetAllCommand_SubModuleComment(2, setting, fLR5092)
     End Function
 
     ''' <summary>
@@ -364,41 +365,40 @@ Module moduleMakePacket
     ''' <param name="a_id"></param>
     ''' <param name="setting"></param>
     ''' <returns></returns>
-    Private Function makeLR5000SetAllCommand_SubMouleComment(ByVal a_id As Byte, ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
+    Private Function makeLR5000SetAllCommand_SubModuleComment(ByVal a_id As Byte, ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
 
         ' Comment slices are 16, 16 and 10 bytes, so at most 42 bytes of a comment are sent.
-        Const one_psocketetsize_one_paketsize As Integer = 16
+        Const OneLine_size As Integer = 16
         Const LastPacket_size As Integer = 10 '最後のパケットのコメントサイズは"10"固定.
 
-        Dim OneLine_size As Integer = one_psocketetsize_one_paketsize
         ' The result is padded to at least 48 bytes. A longer string is returned at full length,
         ' and anything past byte 42 is never sent.
         Dim src_comment As Byte() = convString2Bytes(setting.ModuleComment, OneLine_size, 3)
 
         Dim tmp_packet(0 To OneLine_size + 2 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         ' Index byte values: 0 to 2 are module comment lines, 3 is record mode, 4 is start method,
         ' 6 to 14 are CH1 items and 22 to 30 are CH2 items. &HFF ends the sequence.
         tmp_packet(1) = a_id
 
-        Dim srart_index As Integer
+        Dim start_index As Integer
         Dim length As Integer = OneLine_size
         Select Case a_id
             Case 0
-                srart_index = 0
+                start_index = 0
                 length = OneLine_size
             Case 1
-                srart_index = OneLine_size
+                start_index = OneLine_size
                 length = OneLine_size
             Case 2
-                srart_index = OneLine_size * 2
+                start_index = OneLine_size * 2
                 length = LastPacket_size
             Case Else
-                srart_index = &H0
+                start_index = &H0
         End Select
         ' The third slice copies 10 bytes, leaving packet bytes 12 to 17 zero. A two-byte
         ' Shift_JIS character at source offsets 15 and 16 is split between two packets.
-        System.Buffer.BlockCopy(src_comment, srart_index, tmp_packet, 2, length)
+        System.Buffer.BlockCopy(src_comment, start_index, tmp_packet, 2, length)
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
@@ -440,7 +440,7 @@ Module moduleMakePacket
     Private Function makeLR5000SetAll_etcRecoedMode(ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         ' Only bytes 2 to 6 are set; bytes 7 to 17 stay zero.
         Dim tmp_packet(0 To 18 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         tmp_packet(1) = &H3
 
         With setting
@@ -457,7 +457,7 @@ Module moduleMakePacket
 
     Private Function makeLR5000SetAll_etcStartMethod(ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 18 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         tmp_packet(1) = &H4
 
         With setting
@@ -490,7 +490,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function makeLR5000SetAll_CH_etcChUse(ByVal ch As Integer, ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 18 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         ' The index is 6 for CH1 and 22 for CH2.
         tmp_packet(1) = CByte(6 + CByte(IIf(ch = 0, 0, &H10))) 'CH1:6,CH2:22
 
@@ -556,35 +556,34 @@ Module moduleMakePacket
 
     Private Function makeLR5000SetAll_Sub_CH_Comment(ByVal ch As Integer, ByVal a_id As Byte, ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
 
-        Const one_psocketetsize_one_paketsize As Integer = 16
+        Const OneLine_size As Integer = 16
         Const LastPacket_size As Integer = 10 '最後のパケットのコメントサイズは"10"固定.
 
-        Dim OneLine_size As Integer = one_psocketetsize_one_paketsize
 
         Dim comment As String = CType(IIf(ch = 0, setting.CH1_Comment, setting.CH2_Comment), String)
-        Dim src_comment() As Byte = convString2Bytes(comment, 16, 3)
+        Dim src_comment() As Byte = convString2Bytes(comment, OneLine_size, 3)
         Dim tmp_packet(0 To OneLine_size + 2 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         tmp_packet(1) = CByte(a_id + CByte(IIf(ch = 0, 0, CByte(&H10))))
 
-        Dim srart_index As Integer
+        Dim start_index As Integer
         Dim length As Integer = OneLine_size
 
         ' Subtracting 7 maps ids 7, 8 and 9 onto slices 0, 1 and 2.
         Select Case CInt(a_id - 7)
             Case 0
-                srart_index = 0
+                start_index = 0
                 length = OneLine_size
             Case 1
-                srart_index = OneLine_size
+                start_index = OneLine_size
                 length = OneLine_size
             Case 2
-                srart_index = OneLine_size * 2
+                start_index = OneLine_size * 2
                 length = LastPacket_size
             Case Else
-                srart_index = &H0
+                start_index = &H0
         End Select
-        System.Buffer.BlockCopy(src_comment, srart_index, tmp_packet, 2, length)
+        System.Buffer.BlockCopy(src_comment, start_index, tmp_packet, 2, length)
 
         Return makeNormalCommand(tmp_packet, fLR5092)
 
@@ -595,7 +594,7 @@ Module moduleMakePacket
 #Region "スケーリング"
     Public Function makeLR5000SetAll_CH_Scaling1(ByVal ch As Integer, ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 18 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         ' The index is 10 for CH1 and 26 for CH2.
         tmp_packet(1) = CByte(10 + CByte(IIf(ch = 0, 0, &H10))) 'CH1:6,CH2:22
 
@@ -626,7 +625,7 @@ Module moduleMakePacket
     Public Function makeLR5000SetAll_CH_Scaling2(ByVal ch As Integer, ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 18 - 1) As Byte
         Dim param() As Byte = New Byte(0 To 4 - 1) {}
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         ' The index is 11 for CH1 and 27 for CH2. The four 4-byte values fill bytes 2 to 17
         ' exactly.
         tmp_packet(1) = CByte(11 + CByte(IIf(ch = 0, 0, &H10)))  'CH1:6,CH2:22
@@ -681,25 +680,25 @@ Module moduleMakePacket
         Dim src_comment() As Byte = convString2Bytes(Unit, OneLine_size, 2)
 
         Dim tmp_packet(0 To OneLine_size + 2 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         tmp_packet(1) = CByte(a_id + CByte(IIf(ch = 0, 0, &H10)))
 
-        Dim srart_index As Integer
+        Dim start_index As Integer
         Dim length As Integer = OneLine_size
 
         Select Case CInt(a_id - 12)
             Case 0
-                srart_index = 0
+                start_index = 0
                 length = OneLine_size
             Case 1
-                srart_index = OneLine_size
+                start_index = OneLine_size
                 ' The second slice is 6 bytes, so at most 22 bytes of unit text are sent and the
                 ' rest is dropped.
                 length = 22 - OneLine_size
             Case Else
-                srart_index = &H0
+                start_index = &H0
         End Select
-        System.Buffer.BlockCopy(src_comment, srart_index, tmp_packet, 2, length)
+        System.Buffer.BlockCopy(src_comment, start_index, tmp_packet, 2, length)
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
@@ -717,7 +716,7 @@ Module moduleMakePacket
     ''' <remarks></remarks>
     Public Function makeLR5000SetAll_CH_etcAlarm(ByVal ch As Integer, ByVal setting As ClassLR5000Info.LR5000Settings, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 18 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.SettingAllCommand
         ' The index is 14 for CH1 and 30 for CH2.
         tmp_packet(1) = CByte(14 + CByte(IIf(ch = 0, 0, &H10)))  'CH1:6,CH2:22
 
@@ -774,7 +773,7 @@ Module moduleMakePacket
     '''<summary> ３．２５．２．３　測定データ（リアルタイム測定）取得クエリ </summary>
     Public Function MakeLR5000MoniQuery(Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H30
+        tmp_packet(0) = LR5000Command.MonitorQuery
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
@@ -783,7 +782,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5000MeasQuery(Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H34
+        tmp_packet(0) = LR5000Command.MeasQuery
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
@@ -793,7 +792,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5000TimeCommand(ByVal new_time As Date, Optional ByVal fLR5092 As Boolean = False, Optional ByVal fSendToLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 5 - 1) As Byte
-        tmp_packet(0) = &H10
+        tmp_packet(0) = LR5000Command.TimeCommand
 
         ' Date.MinValue stands for the current local time.
         If new_time = Date.MinValue Then
@@ -818,21 +817,21 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5000TimeQuery(Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H14
+        tmp_packet(0) = LR5000Command.TimeQuery
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
 
     Public Function MakeLR5000IDNQuery(Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H0
+        tmp_packet(0) = LR5000Command.IDNQuery
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
 
     Public Function MakeLR5000StatusQuery(Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H4
+        tmp_packet(0) = LR5000Command.StatusQuery
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
@@ -840,26 +839,26 @@ Module moduleMakePacket
     ''' <summary> バッテリ信号値クエリ </summary>
     Public Function MakeLR5000BatteryQuery(Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &HC
+        tmp_packet(0) = LR5000Command.BatteryQuery
 
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
 
     Public Function MakeLR5000RecordStartCommand(Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H40
+        tmp_packet(0) = LR5000Command.RecordStartCommand
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
 
     Public Function MakeLR5000RecordStopCommand(Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H44
+        tmp_packet(0) = LR5000Command.RecordStopCommand
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
 
     Public Function MakeLR5000DataClearCommand(Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &HD4
+        tmp_packet(0) = LR5000Command.ClearRecoadDataCommand
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
 
@@ -868,7 +867,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5000RecordInfoQuery(ByVal a_bank As Byte, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 2 - 1) As Byte
-        tmp_packet(0) = &H50
+        tmp_packet(0) = LR5000Command.RecordInfoQuery
         tmp_packet(1) = a_bank
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
@@ -876,7 +875,7 @@ Module moduleMakePacket
     ''' <summary> ２８．７．２．３　記録設定クエリ（全項目） </summary>
     Public Function MakeLR5000RecordSettingQuery(ByVal a_recID As Byte, Optional ByVal fLR5092 As Boolean = False) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 2 - 1) As Byte
-        tmp_packet(0) = &H54
+        tmp_packet(0) = LR5000Command.RecordSettingQuery
         tmp_packet(1) = a_recID
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
@@ -886,7 +885,7 @@ Module moduleMakePacket
         ' Layout: &H5C, the record ID, the collect ID in bytes 2 to 5, and the last time in bytes
         ' 6 to 9.
         Dim tmp_packet(0 To 10 - 1) As Byte
-        tmp_packet(0) = &H5C
+        tmp_packet(0) = LR5000Command.SetCollectedLastTime
         tmp_packet(1) = a_recID
         Dim data() As Byte = BitConverter.GetBytes(a_CollectID)
         Buffer.BlockCopy(data, 0, tmp_packet, 2, data.Length)
@@ -900,7 +899,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5000ResetCommand(Optional ByVal fLR5092 As Boolean = False) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &HD0
+        tmp_packet(0) = LR5000Command.ResetCommand
         Return makeNormalCommand(tmp_packet, fLR5092)
     End Function
 
@@ -920,7 +919,7 @@ Module moduleMakePacket
         ' Layout: &H58, the record ID, the start time in bytes 2 to 5, and the end time in bytes 6
         ' to 9.
         Dim tmp_packet(0 To 10 - 1) As Byte
-        tmp_packet(0) = &H58
+        tmp_packet(0) = LR5000Command.RecordDataQuery
         tmp_packet(1) = a_recID
 
         Dim start() As Byte = BitConverter.GetBytes(start_time)
@@ -938,7 +937,7 @@ Module moduleMakePacket
     Public Function MakeLR5000FactLR5021DataQuery() As ClassSendArgsLR5000
 
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &HD8
+        tmp_packet(0) = LR5000Command.LR5021DataQuery
         ' This query always uses the &H49 header.
         Return makeNormalCommand(tmp_packet, False)
     End Function
@@ -952,7 +951,7 @@ Module moduleMakePacket
         Dim tmp_packet(0 To 1 - 1) As Byte
         ' This is the same command byte as MakeLR5000BatteryQuery; only the header differs, and
         ' here it is always &H51.
-        tmp_packet(0) = &HC
+        tmp_packet(0) = LR5000Command.LR5092_LR5000StatusQuery
         Return makeNormalCommand(tmp_packet, True)
     End Function
 
@@ -969,7 +968,7 @@ Module moduleMakePacket
         End If
 
         Dim tmp_packet(0 To tmp_bytes.Length + 2 - 1) As Byte
-        tmp_packet(0) = CByte(48 And &HFF)
+        tmp_packet(0) = LR5000Command.LR5092_LR5000SettingCommand
         tmp_packet(1) = a_number
         Buffer.BlockCopy(tmp_bytes, 0, tmp_packet, 2, tmp_bytes.Length)
 
@@ -978,9 +977,9 @@ Module moduleMakePacket
 
     ''' <summary> LR5000全設定更新 削除コマンド </summary>
     ''' <returns></returns>
-    Public Function MakeLR5092_DeleteLR50000SettingCommand(ByVal a_number As Byte) As Comm.ClassSendArgsLR5000
+    Public Function MakeLR5092_DeleteLR5000SettingCommand(ByVal a_number As Byte) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 2 - 1) As Byte
-        tmp_packet(0) = &H3C
+        tmp_packet(0) = LR5000Command.LR5092_LR5000SettingClearCommand
         tmp_packet(1) = a_number
         Return makeNormalCommand(tmp_packet, True)
 
@@ -991,7 +990,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5092_LR5000SettingQuery(ByVal a_number As Byte) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 2 - 1) As Byte
-        tmp_packet(0) = &H34
+        tmp_packet(0) = LR5000Command.LR5092_LR5000SettingQuery
         tmp_packet(1) = a_number
         Return makeNormalCommand(tmp_packet, True)
     End Function
@@ -999,7 +998,7 @@ Module moduleMakePacket
     ''' <summary> SD情報コマンド </summary>
     Public Function MakeLR5092_SDStatusQuery() As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H8
+        tmp_packet(0) = LR5000Command.LR5092_SD_IDNQuery
         Return makeNormalCommand(tmp_packet, True)
     End Function
 
@@ -1007,14 +1006,14 @@ Module moduleMakePacket
     ''' <summary> モジュールに記載する名称の設定(39 × 1行) </summary>
     ''' <param name="a_comment"></param>
     ''' <returns></returns>
-    Public Function MakeLR5092_ModuleCommentComand(ByVal a_comment As String) As ClassSendArgsLR5000
+    Public Function MakeLR5092_ModuleCommentCommand(ByVal a_comment As String) As ClassSendArgsLR5000
         ' The comment goes as one 42-byte slice, making a 43-byte payload. Strings longer than 42
         ' bytes are truncated.
         Const OneLine_size As Integer = 42   '39行分 nullがある.
         Dim src_comment() As Byte = convString2Bytes(a_comment, OneLine_size, 1)
 
         Dim tmp_packet(0 To OneLine_size + 1 - 1) As Byte
-        tmp_packet(0) = &H20
+        tmp_packet(0) = LR5000Command.LR5092_ModuleCommentCommand
         Buffer.BlockCopy(src_comment, 0, tmp_packet, 1, tmp_packet.Length - 1)
 
         Return makeNormalCommand(tmp_packet, True)
@@ -1025,30 +1024,30 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5092_ModuleCommentQuery() As ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H24
+        tmp_packet(0) = LR5000Command.LR5092_ModuleCommentQuery
         Return makeNormalCommand(tmp_packet, True)
     End Function
 
 
     ''' <summary> IR端末に記録されたデータの情報取得する. </summary>
-    ''' <param name="a_clsLR5092RecDataIndo"></param>
+    ''' <param name="a_clsLR5092RecDataInfo"></param>
     ''' <returns></returns>
-    Public Function MakeLR5092_RecDataInfoQuery(ByVal a_clsLR5092RecDataIndo As ClassLR5092.ClassLR5092_FirmRecDataInfo) As ClassSendArgsLR5000
+    Public Function MakeLR5092_RecDataInfoQuery(ByVal a_clsLR5092RecDataInfo As ClassLR5092.ClassLR5092_FirmRecDataInfo) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 21 - 1) As Byte
-        tmp_packet(0) = CByte(&H40)
+        tmp_packet(0) = LR5000Command.LR5092_RecordInfoQuery
         ' Conv2Packet has 20 bytes to fill, starting at offset 1.
-        a_clsLR5092RecDataIndo.Conv2Packet(tmp_packet, 1)
+        a_clsLR5092RecDataInfo.Conv2Packet(tmp_packet, 1)
 
         Return makeNormalCommand(tmp_packet, True)
     End Function
 
     ''' <summary> IRの記録データ転送コマンド(ファイル作成) </summary>
-    ''' <param name="a_clsLR5092RecDataIndo"></param>
+    ''' <param name="a_clsLR5092RecDataInfo"></param>
     ''' <returns></returns>
-    Public Function MakeLR5092_FileQuery(ByVal a_clsLR5092RecDataIndo As ClassLR5092.ClassLR5092_FirmRecDataInfo) As ClassSendArgsLR5000
+    Public Function MakeLR5092_FileQuery(ByVal a_clsLR5092RecDataInfo As ClassLR5092.ClassLR5092_FirmRecDataInfo) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 21 - 1) As Byte
-        tmp_packet(0) = &H44
-        a_clsLR5092RecDataIndo.Conv2Packet(tmp_packet, 1)
+        tmp_packet(0) = LR5000Command.LR5092_FileQuery
+        a_clsLR5092RecDataInfo.Conv2Packet(tmp_packet, 1)
         Return makeNormalCommand(tmp_packet, True)
     End Function
 
@@ -1057,7 +1056,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5092_SetIrDATimeout_ms(ByVal a_timeout_ms As Integer) As Comm.ClassSendArgsLR5000
         Dim tmp_packet(0 To 5 - 1) As Byte
-        tmp_packet(0) = &H70
+        tmp_packet(0) = LR5000Command.LR5092_SetIrDATimeOutCommand_ms
         ' The Integer is sent as 4 bytes without a range check, so a negative value passes through
         ' unchanged.
         Dim calc() As Byte = BitConverter.GetBytes(a_timeout_ms)
@@ -1072,7 +1071,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5092_BaseSettingCommand(ByVal a_baseSetting As ClassLR5000Info.LR5092BaseSetting) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 9 - 1) As Byte
-        tmp_packet(0) = &H80
+        tmp_packet(0) = LR5000Command.LR5092_SettingCommand
         ' The value 13 is sent as a 4-byte count ahead of the parameter. ConvPacketParameter must
         ' produce at least 4 bytes.
         Dim parameter_byte_num As UInt32 = 13
@@ -1090,14 +1089,14 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeLR5092_BaseSettingQuery() As ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &H84
+        tmp_packet(0) = LR5000Command.LR5092_SettingQuery
         Return makeNormalCommand(tmp_packet, True)
     End Function
 
     ''' <summary> LR5092がSDから取得できるすべてのデータを削除する </summary>
     Public Function MakeLR5092_ClearAllDataCommand() As ClassSendArgsLR5000
         Dim tmp_packet(0 To 1 - 1) As Byte
-        tmp_packet(0) = &HD4
+        tmp_packet(0) = LR5000Command.LR5092_ClearAllDataCommand
         Return makeNormalCommand(tmp_packet, True)
     End Function
 
@@ -1110,7 +1109,7 @@ Module moduleMakePacket
     ''' <returns></returns>
     Public Function MakeFact_LR5092_SerialNumberCommand(ByVal a_serialNumber As Integer, ByVal a_Japanese As Boolean) As ClassSendArgsLR5000
         Dim tmp_packet(0 To 6 - 1) As Byte
-        tmp_packet(0) = &HEC
+        tmp_packet(0) = LR5000Command.Fact_LR5092SetSerialCommand
         Dim num() As Byte = BitConverter.GetBytes(a_serialNumber)
         Buffer.BlockCopy(num, 0, tmp_packet, 1, 4)
         ' 0 is sent for Japanese and 1 otherwise.
