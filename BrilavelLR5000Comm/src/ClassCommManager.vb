@@ -260,40 +260,38 @@ Public Class ClassCommManager
 
     'シリアル番号に対応するLR5000オブジェクトを返す
     Private Function getLR509x(ByVal a_iSerialNumber As Integer) As ClassLR5000CommManager.ClassLR509xDevice
-        Dim IDevice As ClassLR5000CommManager.ClassLR509xDevice
         ' 指定されたシリアル番号のLR5000を取得
-        IDevice = clsLR5000Manager.GetLR509xDevice(a_iSerialNumber, fForceSend)
-        Return IDevice
+        Return clsLR5000Manager.GetLR509xDevice(a_iSerialNumber, fForceSend)
     End Function
 
 
 #Region "LR5000共通コマンドの送信処理"
 
     Public Function Send_LR5000RecordStartStop(ByVal a_iSerialNumber As Integer, ByVal a_fStart As Boolean, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
         If a_fStart Then
-            Return i.Send_LR5000RecordStartCommand(a_fSync, a_CallBackFunction)
+            Return lr509x.Send_LR5000RecordStartCommand(a_fSync, a_CallBackFunction)
         Else
-            Return i.Send_LR5000RecordStopCommand(a_fSync, a_CallBackFunction)
+            Return lr509x.Send_LR5000RecordStopCommand(a_fSync, a_CallBackFunction)
         End If
     End Function
 
     Public Function Send_LR5000ResetCommand(ByVal a_iSerialNumber As Integer, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
 
-        Return i.Send_LR5000ResetCommand(a_fSync, a_CallBackFunction, Not (a_iSerialNumber = i.LoggerSerialNumber))
+        Return lr509x.Send_LR5000ResetCommand(a_fSync, a_CallBackFunction, Not (a_iSerialNumber = lr509x.LoggerSerialNumber))
     End Function
 
     Public Function Send_LR5000ClearRecordData(ByVal a_iSerialNumber As Integer, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000DataClearCommand(a_fSync, a_CallBackFunction, Not (a_iSerialNumber = i.LoggerSerialNumber))
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000DataClearCommand(a_fSync, a_CallBackFunction, Not (a_iSerialNumber = lr509x.LoggerSerialNumber))
     End Function
 
 #End Region
@@ -305,10 +303,10 @@ Public Class ClassCommManager
 #Region "調整モード"
     Public Function Send_LR5000FactAdjustModeCommand(ByVal a_mode As Byte, ByVal a_iSerialNumber As Integer, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted, ByVal a_IsCancelFunction As Delegate_IsCancelFunction) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000FactAdjustModeCommand(a_mode, a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000FactAdjustModeCommand(a_mode, a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
     End Function
 #End Region
 
@@ -316,36 +314,36 @@ Public Class ClassCommManager
     Public Function Send_LR5000FactAdjustCommand(ByVal a_AdjustNumber As Byte, ByVal a_AdjustData As Object, ByVal a_iSerialNumber As Integer, _
                                                 ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted, ByVal a_IsCancelFunction As Delegate_IsCancelFunction) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
 
-        Return i.Send_LR5000FactAdjustCommand(a_AdjustNumber, a_AdjustData, a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
+        Return lr509x.Send_LR5000FactAdjustCommand(a_AdjustNumber, a_AdjustData, a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
     End Function
     Public Function Send_LR5000FactAdjustQuery(ByVal a_iSerialNumber As Integer, _
                                                ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted, ByVal a_IsCancelFunction As Delegate_IsCancelFunction) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000FactAdjustQuery(a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000FactAdjustQuery(a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
     End Function
 #End Region
 
 #Region "ファームver up"
     Public Function Send_LR5000FactVerupModeCommand(ByVal a_mode As Byte, ByVal a_iSerialNumber As Integer, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted, ByVal a_IsCancelFunction As Delegate_IsCancelFunction) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000FactVerupModeCommand(a_mode, a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000FactVerupModeCommand(a_mode, a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
     End Function
     Public Function Send_LR5000FactTransFirmwareCommand(ByVal data() As Byte, ByVal fSendBaseFirm As Boolean, ByVal a_iSerialNumber As Integer, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted, ByVal a_IsCancelFunction As Delegate_IsCancelFunction) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000FactTransFirmwareCommand(data, fSendBaseFirm, a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000FactTransFirmwareCommand(data, fSendBaseFirm, a_fSync, a_CallBackFunction, a_IsCancelFunction, False)
     End Function
 #End Region
 
@@ -355,17 +353,17 @@ Public Class ClassCommManager
         ' KeepAlive is switched on before the device lookup, so it stays on even when NOT_EXIST is
         ' returned. The overload below does the same.
         KeepAlive = True
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000FactInspectionCommand(a_Command, a_SegmentNumber, a_ONOFF, obj)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000FactInspectionCommand(a_Command, a_SegmentNumber, a_ONOFF, obj)
     End Function
     Public Function Send_LR5000FactInspectionCommand(ByVal a_Command As InspectionCommand, ByRef obj As Object, ByVal a_iSerialNumber As Integer) As CommStatus
         KeepAlive = True
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000FactInspectionCommand(a_Command, obj)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000FactInspectionCommand(a_Command, obj)
     End Function
 #End Region
 
@@ -375,33 +373,33 @@ Public Class ClassCommManager
 
     Public Function Recv_LR5000FactMemory(ByVal a_startAddress As UInt32, ByVal a_readBytes As UInt32, ByVal a_iSerialNumber As Integer, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000FactReadMemory(a_startAddress, a_readBytes, a_CallBackFunction, Nothing, False)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000FactReadMemory(a_startAddress, a_readBytes, a_CallBackFunction, Nothing, False)
 
     End Function
 
     Public Function Send_LR5000FactMakeDummyData(ByVal a_iSerialNumber As Integer) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000FactMakeDummyData()
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000FactMakeDummyData()
     End Function
 
     Public Function Recv_LR5000FactAdjustData(ByVal a_iSerialNumber As Integer, ByRef obj As Object) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000FactAdjustData(obj, False)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000FactAdjustData(obj, False)
     End Function
 
     Public Function Send_LR5000FactAdjustWriteData(ByVal a_iSerialNumber As Integer, ByVal a_id As Byte, ByVal a_adjustData() As Byte) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Send_LR5000FactAdjustWriteData(a_id, a_adjustData, False)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Send_LR5000FactAdjustWriteData(a_id, a_adjustData, False)
     End Function
 
 #End Region
@@ -423,16 +421,16 @@ Public Class ClassCommManager
             Return CommStatus.NOT_EXIST
         End If
 
-        Dim drift As Boolean = False
-        ' drift is True only for an LR5092 addressed by its own serial number. The operator is
+        Dim fSendToLR5092 As Boolean = False
+        ' fSendToLR5092 is True only for an LR5092 addressed by its own serial number. The operator is
         ' And, not AndAlso, so CInt(strSerialNumber) runs for every device kind and throws
         ' InvalidCastException if that string is not numeric.
         If CInt(lr509x.LR509xKind) = CInt(Define.enumLR5000ModuleKind.LR5092) And CInt(lr509x.DeviceInfo.strSerialNumber) = a_iSerialNumber Then
-            drift = True
+            fSendToLR5092 = True
         End If
         ' The last-but-one argument is True when the requested serial differs from
         ' LoggerSerialNumber. Reset, data clear and clock query compute it the same way.
-        Return lr509x.Send_LR5000TimeCommand(NewDate, a_fSync, a_CallBackFunction, clsLR5000Manager, Not (a_iSerialNumber = lr509x.LoggerSerialNumber), drift)
+        Return lr509x.Send_LR5000TimeCommand(NewDate, a_fSync, a_CallBackFunction, clsLR5000Manager, Not (a_iSerialNumber = lr509x.LoggerSerialNumber), fSendToLR5092)
     End Function
 
 #End Region
@@ -440,81 +438,81 @@ Public Class ClassCommManager
 #Region "Recv"
 
     Public Function Recv_LR5000Clock(ByVal a_iSerialNumber As Integer, ByRef ModuleDate As DateTime, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000TimeQuery(ModuleDate, a_fSync, a_CallBackFunction, Not (a_iSerialNumber = i.LoggerSerialNumber))
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000TimeQuery(ModuleDate, a_fSync, a_CallBackFunction, Not (a_iSerialNumber = lr509x.LoggerSerialNumber))
     End Function
 
     ' IDN?コマンドの送信処理
     Public Function Recv_LR5000IDNQuery(ByVal a_iSerialNumber As Integer, ByRef info_Lr5000Base As ClassLR5000Info.InfoLR5000Base, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000IDNQuery(info_Lr5000Base, a_fSync, a_CallBackFunction)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000IDNQuery(info_Lr5000Base, a_fSync, a_CallBackFunction)
     End Function
 
     ' xBQコマンドの送信処理
     Public Function Recv_LR5000BatteryQuery(ByVal a_iSerialNumber As Integer, ByRef battery_status As Byte, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000BatteryQuery(battery_status, a_fSync, a_CallBackFunction)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000BatteryQuery(battery_status, a_fSync, a_CallBackFunction)
     End Function
 
     Public Function Send_LR5000AllSetting(ByVal a_iSerialNumber As Integer, ByVal setting As ClassLR5000Info.LR5000Settings) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
         ' Device search is turned off for the whole transfer and then set to True whatever it was
         ' before. An exception from the send leaves it off.
         Me.DeviceSearchEnabled = False
-        Dim result As CommStatus = i.Send_LR5000AllSetting(setting)
+        Dim result As CommStatus = lr509x.Send_LR5000AllSetting(setting)
         Me.DeviceSearchEnabled = True
         Return result
     End Function
 
     'Set All Command
     Public Function Recv_LR5000AllSetting(ByVal a_iSerialNumber As Integer, ByRef setting As ClassLR5000Info.LR5000Settings, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000AllSetting(setting, a_fSync, a_CallBackFunction)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000AllSetting(setting, a_fSync, a_CallBackFunction)
     End Function
 
     'レコーディングステータスの取得
     Public Function Recv_LR5000RecordStatus(ByVal a_iSerialNumber As Integer, ByRef recordStatus As ClassLR5000Info.enumRecStatus, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
 
-        Return i.Recv_LR5000RecordStatus(a_fSync, recordStatus, a_CallBackFunction)
+        Return lr509x.Recv_LR5000RecordStatus(a_fSync, recordStatus, a_CallBackFunction)
     End Function
 
     ''LR5021の測定データを得る
     Public Function Recv_LR5000FactLR5021Data(ByVal a_iSerialNumber As Integer, ByRef MeasData() As Single) As CommStatus
         ' デバイスを取得
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000FactLR5021Data(MeasData)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000FactLR5021Data(MeasData)
     End Function
 
     Public Function Recv_LR5000RecordDataInfo(ByVal a_iSerialNumber As Integer, ByRef recInfo As ClassLR5000Info.InfoLR5000RecData, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000RecordInfoQuery(recInfo, a_fSync, a_CallBackFunction)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000RecordInfoQuery(recInfo, a_fSync, a_CallBackFunction)
     End Function
 
     Public Function Recv_LR5000RecordDataSetting(ByVal a_iSerialNumber As Integer, ByVal a_recID As Integer, ByRef recSetting As ClassLR5000Info.LR5000Settings, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
         ' CByte throws OverflowException for a_recID outside 0 to 255.
-        Return i.Recv_LR5000RecordSettingQuery(CByte(a_recID), recSetting, a_fSync, a_CallBackFunction)
+        Return lr509x.Recv_LR5000RecordSettingQuery(CByte(a_recID), recSetting, a_fSync, a_CallBackFunction)
     End Function
 
     ' Get Record Data Command
@@ -533,11 +531,11 @@ Public Class ClassCommManager
     End Function
 
     Public Function Send_LR5000CollectedLastTime(ByVal a_iSerialNumber As Integer, ByVal a_recID As Byte, ByVal a_collectedLastTime As Integer, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
         ' CUInt throws OverflowException when a_collectedLastTime is negative.
-        Return i.Send_LR5000CollectedLastTime(a_recID, CUInt(a_collectedLastTime), a_fSync, a_CallBackFunction)
+        Return lr509x.Send_LR5000CollectedLastTime(a_recID, CUInt(a_collectedLastTime), a_fSync, a_CallBackFunction)
     End Function
 
     Public Function Start_ReceiveInfoLR5092RecData(ByVal SerialNumber As Integer) As Boolean
@@ -549,10 +547,10 @@ Public Class ClassCommManager
     End Function
 
     Public Function Recv_LR5000MonitorValue(ByVal a_iSerialNumber As Integer, ByRef moni() As Single, ByVal a_fSync As Boolean, ByVal a_CallBackFunction As Delegate_CommCompleted) As CommStatus
-        Dim i As ClassLR5000CommManager.ClassLR509xDevice
-        i = Me.getLR509x(a_iSerialNumber)
-        If i Is Nothing Then Return CommStatus.NOT_EXIST
-        Return i.Recv_LR5000MonitorValue(moni, a_fSync, a_CallBackFunction)
+        Dim lr509x As ClassLR5000CommManager.ClassLR509xDevice
+        lr509x = Me.getLR509x(a_iSerialNumber)
+        If lr509x Is Nothing Then Return CommStatus.NOT_EXIST
+        Return lr509x.Recv_LR5000MonitorValue(moni, a_fSync, a_CallBackFunction)
     End Function
 
 #Region "データ解析関数への橋渡し"

@@ -109,9 +109,9 @@ Public Class ClassLog
         Try
             ' "{2:D2}" has no effect on the string "*". The pattern is year, month, "*" and
             ' ".csv", matching every day of that month.
-            Dim globalExtString As String = String.Format("{0:D4}{1:D2}{2:D2}.{3}", d.Year, d.Month, "*", extString)
+            Dim globPattern As String = String.Format("{0:D4}{1:D2}{2:D2}.{3}", d.Year, d.Month, "*", extString)
             ' A missing folder makes GetFiles throw, and that month is skipped.
-            Dim files() As String = IO.Directory.GetFiles(LogOutFolder, globalExtString)
+            Dim files() As String = IO.Directory.GetFiles(LogOutFolder, globPattern)
             If files Is Nothing Then Exit Sub
 
             Dim i As Integer
