@@ -13,7 +13,7 @@ Friend Class Class391x
     Private Const MAX_USB_PATH As Integer = 260
     Private Const MAX_USB_DEVICE As Integer = 128
     ''' <summary>
-    ''' One record is 272 bytes: a 260-byte path, then useFlag (4), vender (2), product (2) and
+    ''' One record is 272 bytes: a 260-byte path, then useFlag (4), vendor (2), product (2) and
     ''' sn (4), in the field order of ClassUSBList.
     ''' </summary>
     Private Const USB_LIST_CLASS_SIZE As Integer = MAX_USB_PATH + 4 + 2 + 2 + 4
@@ -35,7 +35,7 @@ Friend Class Class391x
         <MarshalAs(UnmanagedType.ByValArray, SizeConst:=MAX_USB_PATH)> _
         Public path As Byte() = New Byte(MAX_USB_PATH) {}
         Public useFlag As Integer
-        Public vender As Short
+        Public vendor As Short
         Public product As Short
         Public sn As Integer
         '-------------------------------------------------
@@ -136,9 +136,9 @@ Friend Class Class391x
     Private Function getCOM391xList(ByVal a_COMPortNumber As Integer) As Integer
 
         Static DetectCOMPortName As String = ""
-        ' s stays 1 while the adapter keeps answering, so 1 is returned only on the first
+        ' fAnswering stays 1 while the adapter keeps answering, so 1 is returned only on the first
         ' answer after a failure or silence.
-        Static s As Integer = 0
+        Static fAnswering As Integer = 0
 
         Static serialport As SerialPort
         Dim fixedString As String
@@ -171,8 +171,8 @@ Friend Class Class391x
         Try
             serialport.Open()
         Catch ex As Exception
-            ' A failed open clears s, so the next successful answer is reported again.
-            s = 0
+            ' A failed open clears fAnswering, so the next successful answer is reported again.
+            fAnswering = 0
             Return 0
         End Try
 
@@ -187,8 +187,8 @@ Friend Class Class391x
                 If fixedString.IndexOf("BRILAVEL,3911") = 0 OrElse _
                   fixedString.IndexOf("3913,") = 0 Then
 
-                    If s = 0 Then
-                        s = 1
+                    If fAnswering = 0 Then
+                        fAnswering = 1
                         rtn = 1
                     End If
                     ' A good first reply skips the second query and goes straight to Close.
@@ -201,24 +201,24 @@ Friend Class Class391x
             serialport.WriteLine("*IDN?")
             fixedString = serialport.ReadLine()
 
-            ' An empty second reply clears s. A non-matching one leaves s unchanged.
+            ' An empty second reply clears fAnswering. A non-matching one leaves it unchanged.
             If String.IsNullOrEmpty(fixedString) Then
-                s = 0
+                fAnswering = 0
                 Exit Try
             End If
 
             If fixedString.IndexOf("BRILAVEL,3911") = 0 OrElse _
              fixedString.IndexOf("3913,") = 0 Then
 
-                If s = 0 Then
-                    s = 1
+                If fAnswering = 0 Then
+                    fAnswering = 1
                     rtn = 1
                 End If
             End If
 
         Catch ex As Exception
-            ' A read that passes the 1000 ms ReadTimeout ends here and clears s.
-            s = 0
+            ' A read that passes the 1000 ms ReadTimeout ends here and clears fAnswering.
+            fAnswering = 0
         End Try
 
 
@@ -257,17 +257,14 @@ Friend Class Class391x
         Next
 
         If revealedSerialCount > 0 Then
-            Dim dtNow As Date = Now
-
-            Debug.Print(dtNow.ToString("HH:mm:ss.ff") & ",391xUSB検出")
+            Debug.Print(Now.ToString("HH:mm:ss.ff") & ",391xUSB検出")
         End If
 
         OldSerialList.Clear()
         If USBList Is Nothing = False Then
             For i As Integer = 0 To a_count - 1
                 If USBList(i) Is Nothing = False Then
-                    Dim usbitem As Integer = USBList(i).sn
-                    OldSerialList.Add(usbitem)
+                    OldSerialList.Add(USBList(i).sn)
                 End If
             Next
         End If

@@ -23,8 +23,7 @@ Friend Class ClassCommObject
             ' With no request this returns an empty array rather than Nothing, so callers can read
             ' Length safely.
             If clsSendArgs Is Nothing Then
-                Dim tmp(-1) As Byte
-                Return tmp
+                Return New Byte() {}
             Else
                 Return clsSendArgs.SendData
             End If

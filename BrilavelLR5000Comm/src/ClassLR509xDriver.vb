@@ -104,15 +104,15 @@ Friend Class ClassLR509xDriver
         Dim current_request As ClassCommRequest = Nothing
         packetReceive = New ClassLR5000Packet.ApplicationPacket
 
-        Dim ErrorOK As Boolean = False
+        Dim ErrorOccurred As Boolean = False
         Do
 1:
             mreThreadWriteRead.WaitOne()
-            If (Threading.Thread.VolatileRead(fThreadEnd) = 0) AndAlso (ErrorOK = False) Then
+            If (Threading.Thread.VolatileRead(fThreadEnd) = 0) AndAlso (ErrorOccurred = False) Then
             Else
                 ' A normal stop reports FORCE_STOP. After an error the last error status is passed
                 ' on instead.
-                If ErrorOK = False Then Status = ClassCommManager.CommStatus.FORCE_STOP
+                If ErrorOccurred = False Then Status = ClassCommManager.CommStatus.FORCE_STOP
                 'スレッド終了時
                 For a = RequestList.Count - 1 To 0 Step -1
                     Dim current_rq As ClassCommRequest = DirectCast(RequestList(a), ClassCommRequest)
@@ -123,7 +123,7 @@ Friend Class ClassLR509xDriver
                     RaiseEvent Event_DriverCommCompleted(Status, current_rq)
                     RequestList.RemoveAt(a)
                 Next
-                If ErrorOK Then
+                If ErrorOccurred Then
                     Debug.Print("{0} ThreadWriteRead 1 DeviceErrorOccurred = 1", Now.ToString("HH:mm:ss.ff"))
                     iDeviceErrorOccurred = 1
                 End If
@@ -141,7 +141,7 @@ Friend Class ClassLR509xDriver
                                 ' thread. Once Close has set fThreadEnd, the event stays set.
                                 If Threading.Thread.VolatileRead(fThreadEnd) = 0 Then mreThreadWriteRead.Reset()
                                 current_request = Nothing
-                                If ErrorOK Then
+                                If ErrorOccurred Then
                                     Debug.Print("{0} ThreadWriteRead 2 DeviceErrorOccurred = 1", Now.ToString("HH:mm:ss.ff"))
                                     iDeviceErrorOccurred = 1
                                 End If
@@ -266,7 +266,7 @@ Friend Class ClassLR509xDriver
                                     strBytes = strBytes & System.Convert.ToString(clsReadBuffer.buffer(b), 16) & " "
                                 Next
                                 Debug.Print("{0} {1}Byte受信:{2}", Now.ToString("HH:mm:ss.ff"), bytes_reaped.ToString, strBytes)
-                            Case 1
+                            Case ModuleUSBExpress.SI_INVALID_HANDLE
                                 '自分より後に接続された機器もオープンされていない扱いになる
                                 Debug.Print("{0}  デバイスエラー", Now.ToString("HH:mm:ss.ff"))
                                 Status = ClassCommManager.CommStatus.DEVICE_ERROR
@@ -378,7 +378,7 @@ WalkThrough:
                     ' After an API or device error the worker takes no further request. On its
                     ' next wake it fails every queued request with that same status, sets
                     ' iDeviceErrorOccurred and ends.
-                    ErrorOK = True
+                    ErrorOccurred = True
             End Select
         Loop
     End Sub
@@ -737,27 +737,26 @@ Pos_ReceivedOK:
     ''' <param name="a_bytesInQueue">残り個数</param>
     ''' <remarks>データがない場合Trueを返す</remarks>
     Private Function IsRXQueueEmpty(ByRef a_bytesInQueue As UInt32) As Boolean
-        Dim LastError As UInt32
-        Const ALREADY_EVER_BEEN_OPEN As Int32 = 1
+        Dim QueueStatus As UInt32
 
         IsRXQueueEmpty = True
-        ' Results 1, 8 and 6 throw, which the worker reports as DEVICE_ERROR. Any other result
-        ' falls through to the status check.
-        Select Case SI_CheckRXQueue(hUSBDevice, a_bytesInQueue, LastError)
+        ' Invalid handle, device I/O failure and invalid parameter throw, which the worker reports
+        ' as DEVICE_ERROR. Any other result falls through to the status check.
+        Select Case SI_CheckRXQueue(hUSBDevice, a_bytesInQueue, QueueStatus)
             Case SI_SUCCESS
-            Case 1, 8
+            Case SI_INVALID_HANDLE, SI_DEVICE_IO_FAILED
                 Debug.Print("SI_INVALID_HANDLE エラー")
                 Throw New SystemException
-            Case 6
+            Case SI_INVALID_PARAMETER
                 Debug.Print("SI_INVALID_PARAMETER エラー")
                 Throw New SystemException
             Case Else
         End Select
 
-        ' Data is reported only when the queue status is neither 0 nor 1 and at least one byte
-        ' waits.
-        If (LastError = ALREADY_EVER_BEEN_OPEN) OrElse _
-           ((LastError = 0) OrElse (a_bytesInQueue < 1)) Then
+        ' Data is reported only when the queue status is neither empty nor overrun and at least
+        ' one byte waits.
+        If (QueueStatus = SI_RX_OVERRUN) OrElse _
+           ((QueueStatus = SI_RX_EMPTY) OrElse (a_bytesInQueue < 1)) Then
             Exit Function
         End If
         IsRXQueueEmpty = False
