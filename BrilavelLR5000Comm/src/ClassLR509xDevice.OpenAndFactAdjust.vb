@@ -8,7 +8,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
         ''' <summary>
         ''' &amp;HFFFF marks "no open port". Every open and close path tests against this value.
         ''' </summary>
-        Private hUSBDevice As UInteger = &HFFFFUI
+        Private hUSBDevice As UInteger = INVALID_HANDLE_VALUE
         Private clsDeviceInfo As New ClassInfoCP210x
 
 #Region "通信スレッド連携"
@@ -57,7 +57,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
 #Region "インスタンス生成"
         Public Sub New(ByVal info As ClassInfoCP210x, ByVal a_sourceAddress As UInteger, ByVal a_clsManager As ClassLR5000CommManager)
             clsDeviceInfo = CType(info.Clone, ClassInfoCP210x)
-            hUSBDevice = &HFFFFUI
+            hUSBDevice = INVALID_HANDLE_VALUE
             _LoggerInfo = New ClassLR5000Info.InfoLR5000Base
 
             _LR509xKind = info.ConvCP210x2LR509xKind
@@ -83,7 +83,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
             Else
                 ' A handle other than &HFFFF means the port is already open, so a repeated Open
                 ' returns True without touching the device or the driver.
-                If hUSBDevice <> &HFFFFUI Then
+                If hUSBDevice <> INVALID_HANDLE_VALUE Then
                     Debug.Print(Now.ToString("HH:mm:ss.ff") & ",Device.Open, INVALID_HANDLE_VALUE")
                     Return True
                 End If
@@ -116,7 +116,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
                 End If
             End If
 
-            hUSBDevice = &HFFFFUI
+            hUSBDevice = INVALID_HANDLE_VALUE
             Return False
         End Function
         Private Sub resetCP210x(ByVal a_devNumber As Integer)
@@ -152,7 +152,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
 
 #Region "クローズ関数"
         Friend Sub Close()
-            If hUSBDevice = &HFFFFUI Then Exit Sub
+            If hUSBDevice = INVALID_HANDLE_VALUE Then Exit Sub
 
             DeviceClose()
         End Sub
@@ -163,7 +163,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
             ' A driver is created at most once per open handle. A second call only logs.
             If clsDriver IsNot Nothing Then
                 Debug.Print(Now.ToString("HH:mm:ss.ff") & ",Device.DeviceOpen, clsDriver Is't Nothing")
-            ElseIf hUSBDevice = &HFFFFUI Then
+            ElseIf hUSBDevice = INVALID_HANDLE_VALUE Then
                 Debug.Print(Now.ToString("HH:mm:ss.ff") & ",Device.DeviceOpen, hUSBDevice = INVALID_HANDLE_VALUE")
             Else
                 clsDriver = New ClassLR509xDriver(hUSBDevice, _LR509xKind, a_sourceAddress)
@@ -201,7 +201,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
 
             Debug.Print("{0} DeviceClose : SI_Close", Now.ToString("HH:mm:ss.ff"))
             SI_Close(hUSBDevice)
-            hUSBDevice = &HFFFFUI
+            hUSBDevice = INVALID_HANDLE_VALUE
 
             RemoveHandler clsDriver.Event_DriverCommCompleted, AddressOf EventRecvCompleted
 
@@ -230,7 +230,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
             Dim data As Byte
             Dim stat As Integer
 
-            If hUSBDevice = &HFFFFUI Then
+            If hUSBDevice = INVALID_HANDLE_VALUE Then
                 Return False
             End If
 
@@ -304,7 +304,7 @@ Partial Friend Class ClassLR5000CommManager   'ClassLR5000CommManager デリゲ�
         Private Function InitUART(ByVal _baudRate As Integer) As Boolean
             Dim stat As Integer
 
-            If hUSBDevice = &HFFFFUI Then
+            If hUSBDevice = INVALID_HANDLE_VALUE Then
                 Return False
             End If
 

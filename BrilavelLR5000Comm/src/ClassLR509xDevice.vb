@@ -169,8 +169,7 @@ Partial Friend Class ClassLR5000CommManager
         End Property
         Private ReadOnly Property isLR5092 As Boolean
             Get
-                Return IIf(_LR509xKind = Define.enumLR5000ModuleKind.LR5092 _
-                                   , True, False)
+                Return _LR509xKind = Define.enumLR5000ModuleKind.LR5092
             End Get
         End Property
 

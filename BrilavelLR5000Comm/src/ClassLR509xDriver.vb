@@ -56,11 +56,11 @@ Friend Class ClassLR509xDriver
     End Sub
     ''' <summary>別スレッドを停止する</summary>
     Public Sub Close()
-        ' 65535 marks a closed driver, so a second Close does nothing.
-        If hUSBDevice = 65535 Then Exit Sub
+        ' INVALID_HANDLE_VALUE marks a closed driver, so a second Close does nothing.
+        If hUSBDevice = INVALID_HANDLE_VALUE Then Exit Sub
 
         ThreadStop()
-        hUSBDevice = 65535
+        hUSBDevice = INVALID_HANDLE_VALUE
     End Sub
     Private Sub ThreadStop()
         If ThreadObj Is Nothing Then Exit Sub
